@@ -393,7 +393,30 @@ Public Class DsVariable
 
     End Sub
 
-    Public WriteOnly Property ValueLabels() As ValueLabelPair(Of Object, String)()
+    Public Property ValueLabels() As ValueLabelPair(Of Object, String)()
+        Get
+            fErrCode.Reset()
+            Dim _values As Array
+            Dim _labels() As String = Nothing
+            ' The labels are read in the form that matches the variable's current type.
+            If 0 = Me.Type Then
+                Dim _nValues() As Double = Nothing
+                fErrCode.errLevel = GetVarNValueLabelInDSManaged(Me._dataset.Name, Me._index, _nValues, _labels)
+                _values = _nValues
+            Else
+                Dim _cValues() As String = Nothing
+                fErrCode.errLevel = GetVarCValueLabelInDSManaged(Me._dataset.Name, Me._index, _cValues, _labels)
+                _values = _cValues
+            End If
+            If fErrCode.IsError Then Throw New FensaraException(fErrCode)
+
+            Dim _pairs(_labels.Length - 1) As ValueLabelPair(Of Object, String)
+            For i As Integer = 0 To _labels.Length - 1
+                _pairs(i).Value = _values.GetValue(i)
+                _pairs(i).Label = _labels(i)
+            Next
+            Return _pairs
+        End Get
         Set(ByVal value() As ValueLabelPair(Of Object, String))
             fErrCode.Reset()
             Dim _old() As ValueLabelPair(Of Object, String) = Me.ValueLabels

@@ -96,7 +96,7 @@ Friend Class FensaraErrorCode
         ' Drops the last four characters of the assembly version to form the registry key name.
         versionLab = version.Substring(0, version.Length - 4)
         regPath = "SOFTWARE\FENSARA\FENSARA-NET " + versionLab + "\FENSARA"
-        regKey = Registry.LocalMachine.OpenSubKey(regPath)
+        regKey = Registry.LocalMachine?.OpenSubKey(regPath)
         ' Empty means no registry entry, and the caller then falls back to the embedded resource.
         GeErrorDir = String.Empty
         If regKey IsNot Nothing Then GeErrorDir = regKey.GetValue("").ToString + "\lang\en\"

@@ -52,7 +52,7 @@ Namespace Internal
 			End Function
 		End Structure
 
-		Public Shared Function Register(name as [String], visible as [Boolean]) As [Integer]
+		Public Shared Function Register(name as [String], visible as [Boolean]) As Integer
 			Dim rc As Integer = 0
 			' Only a new entry reaches the engine. A repeat call returns 0 and does nothing, and
 			' the entry is added only when the engine reports 0.
@@ -96,7 +96,7 @@ Namespace Internal
 			End Get
 		End Property
 
-		Public Shared Function Release(name As [String], visible As [Boolean]) As [Integer]
+		Public Shared Function Release(name As [String], visible As [Boolean]) As Integer
 			Dim rc As Integer = 0
 			If Contains(name, visible) Then
 				rc = DotNetInvokeFensara.EndProcedureManaged()

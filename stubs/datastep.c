@@ -1,0 +1,10 @@
+/*
+ * Plain stand-in for the native backend engine (see fensara.h): datasets in a data step.
+ */
+#include <stdlib.h>
+#include <string.h>
+#include "fensara.h"
+
+void datastep_reset(void)
+{
+}

@@ -1,0 +1,42 @@
+Imports System.IO
+Imports System.Collections
+Imports System.Reflection
+
+' Processor and the backend keep process-wide state, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Starts the backend stand-in with an output file before a test and stops it afterwards.
+''' </summary>
+Public MustInherit Class BackendTest
+    Implements IDisposable
+
+    Protected ReadOnly Processor As New Processor()
+    Protected ReadOnly OutFile As String = Path.GetTempFileName()
+
+    Protected Sub New()
+        Processor.StartFENSARA(OutFile)
+    End Sub
+
+    ''' <summary>
+    ''' The output written so far.
+    ''' </summary>
+    Protected Function Output() As String
+        Return File.ReadAllText(OutFile)
+    End Function
+
+    ''' <summary>
+    ''' Ends what a failed test left open, so that the next test starts clean.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        While DotNetInvokeFensara.HasProcedureManaged()
+            DotNetInvokeFensara.EndProcedureManaged()
+        End While
+        Dim registry As FieldInfo = GetType(Processor).Assembly.GetType("FENSARA.BackendAPI.Controller.Internal.SingleProcedure") _
+            .GetField("registry", BindingFlags.NonPublic Or BindingFlags.Static)
+        CType(registry.GetValue(Nothing), IList).Clear()
+        Processor.StopFENSARA()
+        File.Delete(OutFile)
+    End Sub
+
+End Class
