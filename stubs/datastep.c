@@ -8,3 +8,8 @@
 void datastep_reset(void)
 {
 }
+
+EXPORT int EndDataStep(void)
+{
+    return E_OK;
+}

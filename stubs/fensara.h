@@ -34,6 +34,7 @@ enum {
     E_END_OF_CASES = 23,   /* a warning */
     E_NO_CASE = 24,
     E_COMMAND = 25,
+    E_END_SPLIT = 26,      /* a warning */
     E_VAR_NAME = 27,
     E_CASE_INDEX = 97,
     E_NO_DATASET = 99,

@@ -26,6 +26,25 @@ Public MustInherit Class BackendTest
     End Function
 
     ''' <summary>
+    ''' Defines a numeric variable num and a string variable str of width 8 with a write cursor, and
+    ''' appends the cases (1, "a"), (2, "b") and (3, "b") with an append cursor.
+    ''' </summary>
+    Protected Sub MakeCases()
+        Dim w As DataCursorWrite = Processor.GetWriteCursorInstance()
+        w.SetVariableNameAndType(New String() {"num", "str"}, New Integer() {0, 8})
+        w.CommitDictionary()
+        w.Close()
+        Dim a As DataCursorAppend = Processor.GetAppendCursorInstance()
+        For Each c As Object() In {New Object() {1, "a"}, New Object() {2, "b"}, New Object() {3, "b"}}
+            a.SetValueNumeric("num", c(0))
+            a.SetValueChar("str", CStr(c(1)))
+            a.CommitCase()
+        Next
+        a.EndChanges()
+        a.Close()
+    End Sub
+
+    ''' <summary>
     ''' Ends what a failed test left open, so that the next test starts clean.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
