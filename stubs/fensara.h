@@ -41,6 +41,19 @@ enum {
     E_CURSOR_OPEN = 1025
 };
 
+/* More levels of the message table, used by the data step (datastep.c). */
+enum {
+    E_MEASURE = 34,
+    E_ALIGN = 35,
+    E_STRING_VALUE = 56,      /* a string value for a numeric variable */
+    E_NUMERIC_VALUE = 57,     /* a numeric value for a string variable */
+    E_BLANK_NAME = 87,        /* a blank dataset name */
+    E_VAR_TYPE = 1006,
+    E_FORMAT_TYPE = 1022,
+    E_MRSET = 1063,
+    E_FILE = 1065             /* the file can't be written */
+};
+
 /* A list of strings, each owned by the list. Also the handle of the string list exports. */
 typedef struct {
     int n;
@@ -165,5 +178,20 @@ void datastep_reset(void);
 void output_reset(void);
 /* Part 3: writes the active procedure's tables, text blocks and notes; called by EndProcedure. */
 void output_end_procedure(void);
+
+/* Part 1's readers of the active dataset (core.c), which the data step reuses on its datasets. */
+EXPORT int HasCursor(int *hasCur);
+EXPORT const char *GetVariableFormat(int index, int *err);
+EXPORT int GetVarNMissingValues(int index, int *format, double *v1, double *v2, double *v3);
+EXPORT int GetVarCMissingValues(int index, int *format, char *v1, char *v2, char *v3);
+EXPORT int GetNValueLabels(int index, double **values, char ***labels, int *n);
+EXPORT int GetCValueLabels(int index, char ***values, char ***labels, int *n);
+EXPORT int GetVarAttributeNames(int index, char ***names, int *n);
+EXPORT int GetVarAttributes(int index, const char *attrName, char ***values, int *n);
+EXPORT int GetDataFileAttributeNames(char ***names, int *n);
+EXPORT int GetDataFileAttributes(const char *attrName, char ***values, int *n);
+EXPORT strlist *GetMultiResponseSetNames(int *err);
+EXPORT void GetMultiResponseSet(const char *name, char **label, int *code, char **counted,
+                                int *type, strlist **vars, int *err);
 
 #endif
