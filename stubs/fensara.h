@@ -38,7 +38,8 @@ enum {
     E_VAR_NAME = 27,
     E_CASE_INDEX = 97,
     E_NO_DATASET = 99,
-    E_CURSOR_OPEN = 1025
+    E_CURSOR_OPEN = 1025,
+    E_NO_CATEGORY = 1052
 };
 
 /* A list of strings, each owned by the list. Also the handle of the string list exports. */
@@ -158,6 +159,9 @@ int ds_insert_case(dataset *ds, int row);                 /* 0 or E_CASE_INDEX; 
 int ds_delete_case(dataset *ds, int row);                 /* 0 or E_CASE_INDEX */
 void cell_set_str(cell *c, const variable *v, const char *s);  /* copies, cut to the variable's width */
 void ds_new_name(char *buf, int size);                    /* a name no dataset has */
+
+/* core.c: the format of the active dataset's variable index, as "F8.2"; NULL with *err set. */
+const char *GetVariableFormat(int index, int *err);
 
 /* Each part forgets its own state when the session starts or stops. */
 void core_reset(void);
