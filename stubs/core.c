@@ -84,6 +84,7 @@ EXPORT int Submit(const char *command, int length)
     QueueCommandPart(command, length);
     char *cmd = queued;
     queued = NULL;
+    cmd[strlen(cmd) - 1] = '\0';       /* the blank after the last part */
     out_printf("%s\n", cmd);
     int rc = run_command(cmd);
     free(cmd);

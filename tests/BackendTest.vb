@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Collections
 Imports System.Reflection
+Imports FENSARA.BackendAPI.Controller.ErrorCode
 
 ' Processor and the backend keep process-wide state, so the tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -23,6 +24,14 @@ Public MustInherit Class BackendTest
     ''' </summary>
     Protected Function Output() As String
         Return File.ReadAllText(OutFile)
+    End Function
+
+    ''' <summary>
+    ''' The error level of the FensaraException that action throws.
+    ''' </summary>
+    Protected Function LevelOf(ByVal action As Action) As Integer
+        Assert.Throws(Of FensaraException)(action)
+        Return Processor.GetLastErrorLevel()
     End Function
 
     ''' <summary>

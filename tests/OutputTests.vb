@@ -5,11 +5,6 @@ Imports FENSARA.BackendAPI.Controller.ErrorCode
 Public Class OutputTests
     Inherits BackendTest
 
-    Private Function LevelOf(ByVal action As Action) As Integer
-        Assert.Throws(Of FensaraException)(action)
-        Return Processor.GetLastErrorLevel()
-    End Function
-
     Private Shared Function Str(ByVal value As String) As CellText.NString
         Return New CellText.NString(value)
     End Function
@@ -115,6 +110,7 @@ Public Class OutputTests
         block.Close()
         Assert.Equal(1060, LevelOf(Sub() block.Append("line")))
         Assert.Equal(1013, LevelOf(Sub() Processor.CreateXPathDictionary(" ")))
+        Assert.Equal(27, LevelOf(Sub() Assert.NotNull(New CellText.VarValue("nosuch", 1.0))))
         Processor.StopFENSARA()
         Assert.Equal(17, LevelOf(Sub() Processor.EvaluateXPath("dict", "", "/")))
     End Sub

@@ -3,11 +3,6 @@ Imports FENSARA.BackendAPI.Controller.ErrorCode
 Public Class ProcessorTests
     Inherits BackendTest
 
-    Private Function LevelOf(ByVal action As Action) As Integer
-        Assert.Throws(Of FensaraException)(action)
-        Return Processor.GetLastErrorLevel()
-    End Function
-
     <Fact>
     Public Sub StartsAndStopsTheBackend()
         Assert.True(Processor.IsBackendReady())
@@ -55,6 +50,11 @@ Public Class ProcessorTests
         Processor.StartProcedure("proc")
         Assert.Equal(1032, LevelOf(Sub() Processor.Submit("SPLIT FILE OFF.")))
         Processor.EndProcedure()
+
+        Dim block As TextBlock = Processor.GetTextBlockInstance("implicit", "line", "")
+        Assert.Equal(1038, LevelOf(Sub() Processor.EndProcedure()))
+        block.Close()
+        Assert.False(DotNetInvokeFensara.HasProcedureManaged())
     End Sub
 
     <Fact>

@@ -60,6 +60,7 @@ Namespace CellText
             If fErrCode.IsError() Then
                 Throw New FensaraException(fErrCode)
             End If
+            _index = -1
             ' The bound mixes UInteger and Integer, so it is computed as a Long; with an empty
             ' dataset it is -1 and the loop does not run.
             For i As Integer = 0 To varCount - 1
@@ -131,6 +132,7 @@ Namespace CellText
             If fErrCode.IsError() Then
                 Throw New FensaraException(fErrCode)
             End If
+            _index = -1
             ' Same lookup as in the numeric by-name constructor: ordinal, case-sensitive, first
             ' match wins.
             For i As Integer = 0 To varCount - 1
