@@ -184,18 +184,17 @@ void output_reset(void);
 void output_end_procedure(void);
 
 /* Part 1's readers of the active dataset (core.c), which the data step reuses on its datasets. */
-EXPORT int HasCursor(int *hasCur);
-EXPORT const char *GetVariableFormat(int index, int *err);
-EXPORT int GetVarNMissingValues(int index, int *format, double *v1, double *v2, double *v3);
-EXPORT int GetVarCMissingValues(int index, int *format, char *v1, char *v2, char *v3);
-EXPORT int GetNValueLabels(int index, double **values, char ***labels, int *n);
-EXPORT int GetCValueLabels(int index, char ***values, char ***labels, int *n);
-EXPORT int GetVarAttributeNames(int index, char ***names, int *n);
-EXPORT int GetVarAttributes(int index, const char *attrName, char ***values, int *n);
-EXPORT int GetDataFileAttributeNames(char ***names, int *n);
-EXPORT int GetDataFileAttributes(const char *attrName, char ***values, int *n);
-EXPORT strlist *GetMultiResponseSetNames(int *err);
-EXPORT void GetMultiResponseSet(const char *name, char **label, int *code, char **counted,
-                                int *type, strlist **vars, int *err);
+int HasCursor(int *hasCur);
+int GetVarNMissingValues(int index, int *format, double *v1, double *v2, double *v3);
+int GetVarCMissingValues(int index, int *format, char *v1, char *v2, char *v3);
+int GetNValueLabels(int index, double **values, char ***labels, int *n);
+int GetCValueLabels(int index, char ***values, char ***labels, int *n);
+int GetVarAttributeNames(int index, char ***names, int *n);
+int GetVarAttributes(int index, const char *attrName, char ***values, int *n);
+int GetDataFileAttributeNames(char ***names, int *n);
+int GetDataFileAttributes(const char *attrName, char ***values, int *n);
+strlist *GetMultiResponseSetNames(int *err);
+void GetMultiResponseSet(const char *name, char **label, int *code, char **counted,
+                         int *type, strlist **vars, int *err);
 
 #endif

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports FENSARA.BackendAPI.Controller.AssistType
-Imports FENSARA.BackendAPI.Controller.ErrorCode
 
 Public Class DatastepTests
     Inherits BackendTest
@@ -17,15 +16,6 @@ Public Class DatastepTests
         ds.Cases.Add(New Object() {30, "Ann"})
         ds.Cases.Add(New Object() {Nothing, "Bob"})
         Return ds
-    End Function
-
-    ''' <summary>
-    ''' The level an action fails with, from the exception's text: a setter that rolls back resets
-    ''' the last error level before it rethrows.
-    ''' </summary>
-    Private Shared Function LevelOf(ByVal action As Action) As Integer
-        Dim ex As FensaraException = Assert.Throws(Of FensaraException)(action)
-        Return CInt(Text.RegularExpressions.Regex.Match(ex.Message, "equals to (\d+)").Groups(1).Value)
     End Function
 
     Private Shared Sub Open(ByVal name As String, Optional ByVal isNew As Boolean = False)
@@ -150,7 +140,7 @@ Public Class DatastepTests
 
         ' One variable is too few, a string among numbers is a mix, and q9 is unknown; each
         ' leaves the sets as they were.
-        Dim setTo = Function(vars As String()) LevelOf(Sub() ds.MultiResponseSets = {New VariableSetInfo("$r", "", 1, Nothing, 0, vars)})
+        Dim setTo = Function(vars As String()) LevelOf(Sub() ds.SetMultiResponseSet(New VariableSetInfo("$r", "", 1, Nothing, 0, vars)))
         Assert.Equal(1063, setTo({"q1"}))
         Assert.Equal(1063, setTo({"q1", "name"}))
         Assert.Equal(27, setTo({"q1", "q9"}))
