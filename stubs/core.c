@@ -697,7 +697,7 @@ static int define_var(const char *name, int type)
     if (rc)
         return rc;
     if (type < 0)
-        return 1006;
+        return E_VAR_TYPE;
     if (ds_var(S.active, name))
         return E_NAME_IN_USE;
     dataset tmp = {.nvars = cur.nnew, .vars = cur.newvars};
@@ -764,7 +764,7 @@ EXPORT int SetVarNValueLabel(const char *varName, double value, const char *labe
     int err;
     variable *v = new_var(varName, &err);
     if (v && v->type)
-        return 57;
+        return E_STRING_VAR_VALUE;
     if (v)
         add_label(v, value, NULL, label);
     return err;
@@ -775,7 +775,7 @@ EXPORT int SetVarCValueLabel(const char *varName, const char *value, const char 
     int err;
     variable *v = new_var(varName, &err);
     if (v && !v->type)
-        return 56;
+        return E_NUMERIC_VAR_VALUE;
     if (v)
         add_label(v, 0, value, label);
     return err;
@@ -786,7 +786,7 @@ EXPORT int SetVarNMissingValues(const char *varName, int format, double v1, doub
     int err;
     variable *v = new_var(varName, &err);
     if (v && v->type)
-        return 57;
+        return E_STRING_VAR_VALUE;
     if (v) {
         v->miss_format = format;
         v->nmiss[0] = v1;
@@ -801,8 +801,10 @@ EXPORT int SetVarCMissingValues(const char *varName, int format, const char *v1,
 {
     int err;
     variable *v = new_var(varName, &err);
-    if (v && (!v->type || format < 0 || format > 3))
-        return 56;
+    if (v && !v->type)
+        return E_NUMERIC_VAR_VALUE;
+    if (v && (format < 0 || format > 3))
+        return E_STRING_VAR_VALUE;
     if (v) {
         const char *in[3] = {v1, v2, v3};
         v->miss_format = format;
@@ -819,7 +821,7 @@ EXPORT int SetVarMeasureLevel(const char *varName, int measureLevel)
     int err;
     variable *v = new_var(varName, &err);
     if (v && (measureLevel < 2 || measureLevel > 4))
-        return 34;
+        return E_MEASURE;
     if (v)
         v->measure = measureLevel;
     return err;
@@ -830,7 +832,7 @@ EXPORT int SetVarAlignment(const char *varName, int alignment)
     int err;
     variable *v = new_var(varName, &err);
     if (v && (alignment < 0 || alignment > 2))
-        return 35;
+        return E_ALIGN;
     if (v)
         v->align = alignment;
     return err;
@@ -916,7 +918,7 @@ EXPORT int SetValueNumeric(const char *varName, double value)
     const variable *v;
     cell *c = row_cell(varName, &err, &v);
     if (c && v->type)
-        return 57;
+        return E_STRING_VAR_VALUE;
     if (c)
         c->num = value;
     return err;
@@ -928,7 +930,7 @@ EXPORT int SetValueChar(const char *varName, const char *value, int length)
     const variable *v;
     cell *c = row_cell(varName, &err, &v);
     if (c && !v->type)
-        return 56;
+        return E_NUMERIC_VAR_VALUE;
     if (c) {
         free(c->str);
         c->str = xstrndup(value, length < v->type ? length : v->type);

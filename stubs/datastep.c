@@ -76,12 +76,12 @@ static variable *step_var(const char *name, int index, int *err)
 }
 
 /* A variable of the step that is numeric (string 0) or a string (string 1), or NULL with *err set;
-   the other type gives 57 for a numeric value and 56 for a string one. */
+   a variable of the other type gives the level of its own type. */
 static variable *typed_var(const char *name, int index, int string, int *err)
 {
     variable *v = step_var(name, index, err);
     if (v && (v->type != 0) != string) {
-        *err = string ? E_STRING_VALUE : E_NUMERIC_VALUE;
+        *err = string ? E_NUMERIC_VAR_VALUE : E_STRING_VAR_VALUE;
         return NULL;
     }
     return v;
@@ -518,7 +518,7 @@ EXPORT int SetVarNMissingValuesInDS(const char *name, int index, int format, dou
     if (!v)
         return err;
     if (format < -3 || format == -1 || format > 3)
-        return E_NUMERIC_VALUE;
+        return E_NUMERIC_VAR_VALUE;
     v->miss_format = format;
     v->nmiss[0] = v1;
     v->nmiss[1] = v2;
@@ -535,7 +535,7 @@ EXPORT int SetVarCMissingValuesInDS(const char *name, int index, int format, con
     if (!v)
         return err;
     if (format < 0 || format > 3)
-        return E_STRING_VALUE;
+        return E_STRING_VAR_VALUE;
     const char *in[3] = {v1, v2, v3};
     clear_missing(v);
     v->miss_format = format;

@@ -39,15 +39,11 @@ enum {
     E_CASE_INDEX = 97,
     E_NO_DATASET = 99,
     E_CURSOR_OPEN = 1025,
-    E_NO_CATEGORY = 1052
-};
-
-/* More levels of the message table, used by the data step (datastep.c). */
-enum {
+    E_NO_CATEGORY = 1052,
     E_MEASURE = 34,
     E_ALIGN = 35,
-    E_STRING_VALUE = 56,      /* a string value for a numeric variable */
-    E_NUMERIC_VALUE = 57,     /* a numeric value for a string variable */
+    E_STRING_VAR_VALUE = 56,  /* the value does not suit a string variable */
+    E_NUMERIC_VAR_VALUE = 57, /* the value does not suit a numeric variable */
     E_BLANK_NAME = 87,        /* a blank dataset name */
     E_VAR_TYPE = 1006,
     E_FORMAT_TYPE = 1022,
