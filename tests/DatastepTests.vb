@@ -152,6 +152,7 @@ Public Class DatastepTests
         Dim ds As DsDataset = People()
         ds.VarList.Add("q1", 0)
         ds.MultiResponseSets = {New VariableSetInfo("$s", "", 1, Nothing, 0, New String() {"age", "q1"})}
+        ds.SetDataFileAttribute("origin", New String() {"survey"})
         Dim stepIn As Datastep = Processor.GetDatastepInstance()
         stepIn.SetActive(ds)
         stepIn.Close()
@@ -159,6 +160,9 @@ Public Class DatastepTests
         Assert.Equal(3UI, Processor.GetVariableCount())
         Assert.Equal("name", Processor.GetVariableName(1))
         Assert.Equal(New String() {"$s"}, Processor.GetMultiResponseSetNames())
+        Assert.Equal(New String() {"age", "q1"}, Processor.GetMultiResponseSet("$s").VarNames)
+        Assert.Equal(New String() {"origin"}, Processor.GetDataFileAttributeNames())
+        Assert.Equal(New String() {"survey"}, Processor.GetDataFileAttributes("origin"))
         Dim cursor As DataCursor = Processor.GetReadCursorInstance()
         Dim rows As Array = cursor.GetAllRows()
         cursor.Close()
