@@ -56,6 +56,23 @@ Public Class OutputTests
     End Sub
 
     <Fact>
+    Public Sub FillsRowsAndColumnsOfInsertedDimensions()
+        Dim table As BasePivotTable = Processor.GetBasePivotTableInstance("Grid", "Tmpl", "")
+        Dim cols As Dimension = table.Append(Dimension.Place.column, "C")
+        table.Insert(1, Dimension.Place.row, "R2")
+        Dim r1 As Dimension = table.Insert(1, Dimension.Place.row, "R1")
+        Assert.Same(r1, table.GetDimension(Dimension.Place.row, 1))
+        cols.SetCategory(Str("c1"))
+        cols.SetCategory(Str("c2"))
+        table.SetCellsByRow(New Object() {Str("a"), Str("b")}, New Object() {New CellText.Number(1), New CellText.Number(2)})
+        Assert.Equal(CObj(New CellText.Number(2)), table.GetCell(New Object() {Str("c2"), Str("a"), Str("b")}))
+        Assert.Equal(10, LevelOf(Sub() table.SetDefaultFormatSpec(FormatSpec.Mean, 0)))
+        Assert.Equal(1039, LevelOf(Sub() table.Insert(4, Dimension.Place.row, "R4")))
+        table.Close()
+        Assert.Contains("R1 = b; R2 = a; C = c2: 2", Output())
+    End Sub
+
+    <Fact>
     Public Sub TextBlockSkipsLinesBeforeALine()
         Dim block As TextBlock = Processor.GetTextBlockInstance("Block", "first", "")
         block.Append("second")
