@@ -383,6 +383,29 @@ int ds_delete_case(dataset *ds, int row)
     return E_OK;
 }
 
+/* The label of value num (numeric variables) or str (string ones), or -1. */
+int label_index(const variable *v, double num, const char *str)
+{
+    for (int i = 0; i < v->nlabels; i++)
+        if (str ? strcmp(v->labels[i].str, str) == 0 : v->labels[i].num == num)
+            return i;
+    return -1;
+}
+
+void label_put(variable *v, double num, const char *str, const char *label)
+{
+    int i = label_index(v, num, str);
+    if (i < 0) {
+        v->labels = realloc(v->labels, sizeof(value_label) * (v->nlabels + 1));
+        i = v->nlabels++;
+        v->labels[i].num = num;
+        v->labels[i].str = str ? xstrdup(str) : NULL;
+        v->labels[i].label = NULL;
+    }
+    free(v->labels[i].label);
+    v->labels[i].label = xstrdup(label);
+}
+
 void cell_set_str(cell *c, const variable *v, const char *s)
 {
     free(c->str);

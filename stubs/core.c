@@ -744,21 +744,6 @@ EXPORT int SetVarLabel(const char *varName, const char *label)
     return err;
 }
 
-static void add_label(variable *v, double num, const char *str, const char *label)
-{
-    for (int i = 0; i < v->nlabels; i++)
-        if (str ? strcmp(v->labels[i].str, str) == 0 : v->labels[i].num == num) {
-            free(v->labels[i].label);
-            v->labels[i].label = xstrdup(label);
-            return;
-        }
-    v->labels = realloc(v->labels, sizeof(value_label) * (v->nlabels + 1));
-    value_label *l = &v->labels[v->nlabels++];
-    l->num = num;
-    l->str = str ? xstrdup(str) : NULL;
-    l->label = xstrdup(label);
-}
-
 EXPORT int SetVarNValueLabel(const char *varName, double value, const char *label)
 {
     int err;
@@ -766,7 +751,7 @@ EXPORT int SetVarNValueLabel(const char *varName, double value, const char *labe
     if (v && v->type)
         return E_STRING_VAR_VALUE;
     if (v)
-        add_label(v, value, NULL, label);
+        label_put(v, value, NULL, label);
     return err;
 }
 
@@ -777,7 +762,7 @@ EXPORT int SetVarCValueLabel(const char *varName, const char *value, const char 
     if (v && !v->type)
         return E_NUMERIC_VAR_VALUE;
     if (v)
-        add_label(v, 0, value, label);
+        label_put(v, 0, value, label);
     return err;
 }
 

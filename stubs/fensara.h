@@ -168,6 +168,8 @@ int ds_insert_case(dataset *ds, int row);                 /* 0 or E_CASE_INDEX; 
 int ds_delete_case(dataset *ds, int row);                 /* 0 or E_CASE_INDEX */
 void cell_set_str(cell *c, const variable *v, const char *s);  /* copies, cut to the variable's width */
 void ds_new_name(char *buf, int size);                    /* a name no dataset has */
+int label_index(const variable *v, double num, const char *str);   /* -1 when unlabelled */
+void label_put(variable *v, double num, const char *str, const char *label);  /* adds or replaces */
 
 /* core.c: the format of the active dataset's variable index, as "F8.2"; NULL with *err set. */
 const char *GetVariableFormat(int index, int *err);
