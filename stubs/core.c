@@ -2,6 +2,7 @@
  * Plain stand-in for the native backend engine (see fensara.h): commands, the active dataset's
  * dictionary, cursors and procedures.
  */
+#include <ctype.h>
 #include <math.h>
 #include <float.h>
 #include <stdlib.h>
@@ -11,6 +12,7 @@
 /* ---- commands ---- */
 
 static char *queued;          /* command parts queued before the Submit that ends them */
+#define END_OF_COMMAND '\x1e'  /* follows a queued part that ends with a period */
 
 /* Acts on SET UNICODE ON|OFF, SPLIT FILE BY v1 v2 | OFF and WEIGHT BY v | OFF. */
 static int run_command(char *cmd)
@@ -69,25 +71,37 @@ EXPORT int QueueCommandPart(const char *line, int length)
     if (!S.running)
         return E_NOT_RUNNING;
     size_t old = queued ? strlen(queued) : 0;
+    int end = length;
+    while (end > 0 && isspace((unsigned char)line[end - 1]))
+        end--;
     queued = realloc(queued, old + length + 2);
     memcpy(queued + old, line, length);
-    queued[old + length] = ' ';
+    queued[old + length] = end > 0 && line[end - 1] == '.' ? END_OF_COMMAND : ' ';
     queued[old + length + 1] = '\0';
     return E_OK;
 }
 
-/* Logs the queued parts and this command as one command, then acts on it. */
+/* Logs and acts on each command of the queued parts and this one in turn, the parts of a
+   command joined by blanks. Returns the first error level. */
 EXPORT int Submit(const char *command, int length)
 {
     if (!S.running)
         return E_NOT_RUNNING;
     QueueCommandPart(command, length);
-    char *cmd = queued;
+    char *all = queued;
     queued = NULL;
-    cmd[strlen(cmd) - 1] = '\0';       /* the blank after the last part */
-    out_printf("%s\n", cmd);
-    int rc = run_command(cmd);
-    free(cmd);
+    int rc = E_OK;
+    for (char *cmd = all, *end; *cmd; cmd = end + 1) {
+        end = strchr(cmd, END_OF_COMMAND);
+        if (!end)
+            end = cmd + strlen(cmd) - 1;   /* the blank after the last part */
+        *end = '\0';
+        out_printf("%s\n", cmd);
+        int level = run_command(cmd);
+        if (rc == E_OK)
+            rc = level;
+    }
+    free(all);
     return rc;
 }
 
@@ -892,7 +906,6 @@ static cell *row_cell(const char *varName, int *err, const variable **var)
         }
         cur.nrow = S.active->nvars;
     }
-    cur.row_set[i] = 1;
     *var = &S.active->vars[i];
     return &cur.row[i];
 }
@@ -904,8 +917,10 @@ EXPORT int SetValueNumeric(const char *varName, double value)
     cell *c = row_cell(varName, &err, &v);
     if (c && v->type)
         return E_STRING_VAR_VALUE;
-    if (c)
+    if (c) {
         c->num = value;
+        cur.row_set[c - cur.row] = 1;
+    }
     return err;
 }
 
@@ -919,6 +934,7 @@ EXPORT int SetValueChar(const char *varName, const char *value, int length)
     if (c) {
         free(c->str);
         c->str = xstrndup(value, length < v->type ? length : v->type);
+        cur.row_set[c - cur.row] = 1;
     }
     return err;
 }

@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Collections
-Imports System.Reflection
 Imports FENSARA.BackendAPI.Controller.ErrorCode
 
 ' Processor and the backend keep process-wide state, so the tests run one at a time.
@@ -60,9 +58,6 @@ Public MustInherit Class BackendTest
         While DotNetInvokeFensara.HasProcedureManaged()
             DotNetInvokeFensara.EndProcedureManaged()
         End While
-        Dim registry As FieldInfo = GetType(Processor).Assembly.GetType("FENSARA.BackendAPI.Controller.Internal.SingleProcedure") _
-            .GetField("registry", BindingFlags.NonPublic Or BindingFlags.Static)
-        CType(registry.GetValue(Nothing), IList).Clear()
         Processor.StopFENSARA()
         File.Delete(OutFile)
     End Sub

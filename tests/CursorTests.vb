@@ -116,6 +116,35 @@ Public Class CursorTests
     End Sub
 
     <Fact>
+    Public Sub RefusedValueLeavesTheCaseMissing()
+        MakeCases()
+        Dim a As DataCursorAppend = Processor.GetAppendCursorInstance()
+        Assert.Equal(57, LevelOf(Sub() a.SetValueChar("num", "four")))
+        a.SetValueChar("str", "d")
+        a.CommitCase()
+        a.EndChanges()
+        a.Close()
+        Dim rows As Array = Processor.GetReadCursorInstance().GetAllRows()
+        Assert.Null(rows.GetValue(3, 0))
+        Assert.Equal(CObj("d       "), rows.GetValue(3, 1))
+    End Sub
+
+    <Fact>
+    Public Sub CommaFormatReadsBackAsANumber()
+        Dim w As DataCursorWrite = Processor.GetWriteCursorInstance()
+        w.SetOneVariableNameAndType("amount", 0)
+        w.SetVariableFormat("amount", 3, 10, 2)
+        w.CommitDictionary()
+        w.Close()
+        Dim a As DataCursorAppend = Processor.GetAppendCursorInstance()
+        a.SetValueNumeric("amount", 1234.5)
+        a.CommitCase()
+        a.EndChanges()
+        a.Close()
+        Assert.Equal(New Object() {1234.5}, Processor.GetReadCursorInstance().GetRow())
+    End Sub
+
+    <Fact>
     Public Sub RefusesASecondCursorAndBadIndexSets()
         MakeCases()
         Dim cursor As DataCursor = Processor.GetReadCursorInstance()
@@ -128,6 +157,8 @@ Public Class CursorTests
         Assert.Equal(1028, Processor.GetLastErrorLevel())
         Assert.Throws(Of FensaraException)(Function() cursor.GetRow())
         Assert.Equal(1033, Processor.GetLastErrorLevel())
+        Processor.StartProcedure("P")
+        Processor.EndProcedure()
     End Sub
 
 End Class

@@ -43,6 +43,28 @@ Public Class ProcessorTests
     End Sub
 
     <Fact>
+    Public Sub StopClosesTheOpenCursor()
+        Processor.GetReadCursorInstance()
+        Processor.StopFENSARA()
+        Processor.StartFENSARA(OutFile)
+        Processor.StartProcedure("P")
+        Processor.EndProcedure()
+        Assert.False(DotNetInvokeFensara.HasProcedureManaged())
+    End Sub
+
+    <Fact>
+    Public Sub SubmitsSeveralCommandsInOneCall()
+        MakeCases()
+        Processor.Submit(New String() {"SPLIT FILE BY str.", "WEIGHT BY num."})
+        Assert.Equal(New String() {"str"}, Processor.GetSplitVariableNames())
+        Assert.Equal("num", Processor.WeightVariable)
+
+        Assert.Equal(27, LevelOf(Sub() Processor.Submit("WEIGHT BY nothing.\nSPLIT FILE OFF.")))
+        Assert.Empty(Processor.GetSplitVariableNames())
+        Assert.Contains("WEIGHT BY nothing." & vbLf & "SPLIT FILE OFF.", Output())
+    End Sub
+
+    <Fact>
     Public Sub RefusesBadCommands()
         Assert.Equal(1003, LevelOf(Sub() Processor.Submit(New Object() {"a.", 1})))
         Assert.Equal(1014, LevelOf(Sub() Processor.SetMacroValue("!m", New String() {" "})))

@@ -140,7 +140,10 @@ Public Class Processor
                 fErrCode.errLevel = 1012
                 Throw (New ErrorCode.FensaraException(fErrCode))
             End If
-            ' Datastep input is closed before the engine stops.
+            ' The tracked cursor and Datastep input are closed before the engine stops.
+            If (fCur IsNot Nothing) Then
+                fCur.Close()
+            End If
             Datastep.CloseIn()
             DotNetInvokeFensara.StopFensaraManaged()
         End If
@@ -1471,11 +1474,6 @@ Public Class Processor
             fErrCode.errLevel = 9
             Throw (New ErrorCode.FensaraException(fErrCode))
         End If
-        ' With no procedure registered, the cursor gets its own registration so it can be used
-        ' outside StartProcedure.
-        If SingleProcedure.Count = 0 Then
-            SingleProcedure.RegisterCursor()
-        End If
         Select Case accessType
             Case CursorAccess.Read
                 Processor.fCur = New DataCursor(CType((indexSet), Integer()), fErrCode)
@@ -1485,6 +1483,11 @@ Public Class Processor
             Case CursorAccess.Append
                 Processor.fCur = New DataCursorAppend(fErrCode)
         End Select
+        ' Once the cursor is made and no procedure is registered, the cursor gets its own
+        ' registration so it can be used outside StartProcedure.
+        If SingleProcedure.Count = 0 Then
+            SingleProcedure.RegisterCursor()
+        End If
 
 
         Return Processor.fCur

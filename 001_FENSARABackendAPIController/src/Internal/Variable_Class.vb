@@ -208,35 +208,16 @@ Friend Class FENSARA_Converter
 
     Public Shared Function Convert(ByVal obj As Object, ByVal formatType As Integer) As Object
 
-        Const FENSARA_FMT_A As Integer = 1
-        Const FENSARA_FMT_AHEX As Integer = 2
-        Const FENSARA_FMT_COLOR As Integer = 3
-        Const FENSARA_FMT_F As Integer = 4
-        Const FENSARA_FMT_B As Integer = 5
-        Const FENSARA_FMT_PIBHEX As Integer = 6
-        Const FENSARA_FMT_P As Integer = 7
-        Const FENSARA_FMT_PIB As Integer = 8
-        Const FENSARA_FMT_PK As Integer = 9
-        Const FENSARA_FMT_RB As Integer = 10
-        Const FENSARA_FMT_RBHEX As Integer = 11
-        Const FENSARA_FMT_Z As Integer = 12
-        Const FENSARA_FMT_N As Integer = 15
-        Const FENSARA_FMT_E As Integer = 16
-        Const FENSARA_FMT_DATE As Integer = 20
-        Const FENSARA_FMT_XFMT_END As Integer = 53
-
-        ' Codes 1-3 give String, and 4-12, 15-17 and 20-53 give Double. Codes 0, 13, 14, 18, 19,
-        ' negatives and anything above 53 reach Case Else.
+        ' FIELD_Type numbers the formats: A and AHEX give String, its numeric formats give
+        ' Double. Codes it lacks (0, 13, 14, 18, 19, negatives, above 53) reach Case Else.
         Select Case formatType
-            Case FENSARA_FMT_A, FENSARA_FMT_AHEX
+            Case FIELD_Type.fmt_A, FIELD_Type.fmt_AHEX
                 Return CType(obj, String)
-            Case FENSARA_FMT_COLOR
-                Return CType(obj, String)
-            Case FENSARA_FMT_F, FENSARA_FMT_B, FENSARA_FMT_PIBHEX, FENSARA_FMT_P, FENSARA_FMT_PIB, FENSARA_FMT_PK, FENSARA_FMT_RB, FENSARA_FMT_RBHEX, FENSARA_FMT_Z, FENSARA_FMT_N, FENSARA_FMT_E, 17
+            Case FIELD_Type.fmt_COMMA To FIELD_Type.fmt_RBHEX, FIELD_Type.fmt_Z To FIELD_Type.fmt_E
                 ' Uses VB conversion, so a String holding non-numeric text throws
                 ' InvalidCastException.
                 Return CType(obj, Double)
-            Case FENSARA_FMT_DATE To FENSARA_FMT_XFMT_END
+            Case FIELD_Type.fmt_DATE To FIELD_Type.fmt_LCJ
                 Return CType(obj, Double)
             Case Else
                 ' A new instance still writes the shared level, overwriting whatever the caller
