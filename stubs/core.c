@@ -883,8 +883,9 @@ EXPORT int CommitHeader(void)
 
 /* ---- write and append cursors: values ---- */
 
-/* The value slot of varName for the current case (write) or the new case (append). */
-static cell *row_cell(const char *varName, int *err, const variable **var)
+/* The value slot of varName for the current case (write) or the new case (append), marked as
+   set. A value of the other type than the variable's (string or not) is refused, 56 or 57. */
+static cell *row_cell(const char *varName, int string, int *err, const variable **var)
 {
     if ((*err = cursor_check(0)) != E_OK)
         return NULL;
@@ -897,6 +898,10 @@ static cell *row_cell(const char *varName, int *err, const variable **var)
         *err = E_VAR_NAME;
         return NULL;
     }
+    if (!S.active->vars[i].type != !string) {
+        *err = string ? E_NUMERIC_VAR_VALUE : E_STRING_VAR_VALUE;
+        return NULL;
+    }
     if (cur.nrow < S.active->nvars) {
         cur.row = realloc(cur.row, sizeof(cell) * S.active->nvars);
         cur.row_set = realloc(cur.row_set, S.active->nvars);
@@ -906,6 +911,7 @@ static cell *row_cell(const char *varName, int *err, const variable **var)
         }
         cur.nrow = S.active->nvars;
     }
+    cur.row_set[i] = 1;
     *var = &S.active->vars[i];
     return &cur.row[i];
 }
@@ -914,13 +920,9 @@ EXPORT int SetValueNumeric(const char *varName, double value)
 {
     int err;
     const variable *v;
-    cell *c = row_cell(varName, &err, &v);
-    if (c && v->type)
-        return E_STRING_VAR_VALUE;
-    if (c) {
+    cell *c = row_cell(varName, 0, &err, &v);
+    if (c)
         c->num = value;
-        cur.row_set[c - cur.row] = 1;
-    }
     return err;
 }
 
@@ -928,13 +930,10 @@ EXPORT int SetValueChar(const char *varName, const char *value, int length)
 {
     int err;
     const variable *v;
-    cell *c = row_cell(varName, &err, &v);
-    if (c && !v->type)
-        return E_NUMERIC_VAR_VALUE;
+    cell *c = row_cell(varName, 1, &err, &v);
     if (c) {
         free(c->str);
         c->str = xstrndup(value, length < v->type ? length : v->type);
-        cur.row_set[c - cur.row] = 1;
     }
     return err;
 }
