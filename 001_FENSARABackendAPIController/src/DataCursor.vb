@@ -71,17 +71,6 @@ Public Class DataCursor : Inherits BaseCursor
 
     End Sub 'Close
 
-    Public Overrides Sub Reset()
-
-        CheckRunning()
-
-        fErrCode.errLevel = DotNetInvokeFensara.ResetDataPassManaged()
-        If fErrCode.IsError Then
-            Throw New ErrorCode.FensaraException(fErrCode)
-        End If
-
-    End Sub 'Reset 
-
     ''' <summary>
     ''' Remaining cases = CaseCount - cursor position. For example, 10 cases with the cursor at
     ''' 10 gives 0, which sets level 23 and returns Nothing without throwing. If CaseCount is
