@@ -181,6 +181,7 @@ static void free_strings(char **a, int n)
 {
     for (int i = 0; a && i < n; i++)
         free(a[i]);
+    free(a);
 }
 
 EXPORT unsigned int GetVariableCount(int *err)
@@ -296,9 +297,10 @@ EXPORT int GetNValueLabels(int index, double **values, char ***labels, int *n)
     return E_OK;
 }
 
-/* The caller frees both arrays itself. */
+/* Frees the labels and both arrays. */
 EXPORT int FreeNValueLabels(double *values, char **labels, int n)
 {
+    free(values);
     free_strings(labels, n);
     return E_OK;
 }
@@ -360,7 +362,6 @@ EXPORT int GetVarAttributes(int index, const char *attrName, char ***values, int
     return v ? attr_values(&v->attrs, attrName, values, n) : err;
 }
 
-/* The caller frees the array itself. */
 EXPORT int FreeAttributeNames(char **names, int n)
 {
     free_strings(names, n);
@@ -681,7 +682,7 @@ EXPORT int GetNumericValue(unsigned int index, double *result, int *isMissing)
 }
 
 /* Copies the value into the caller's buffer, padded with blanks to bufferLength bytes. */
-EXPORT int GetStringValue(unsigned int index, char **result, int bufferLength, int *isMissing)
+EXPORT int GetStringValue(unsigned int index, char *result, int bufferLength, int *isMissing)
 {
     int err;
     cell *c = current_cell(index, &err);
@@ -689,8 +690,8 @@ EXPORT int GetStringValue(unsigned int index, char **result, int bufferLength, i
         return err;
     variable *v = &S.active->vars[index];
     int len = (int)strlen(c->str);
-    memset(*result, ' ', bufferLength);
-    memcpy(*result, c->str, len < bufferLength ? len : bufferLength);
+    memset(result, ' ', bufferLength);
+    memcpy(result, c->str, len < bufferLength ? len : bufferLength);
     *isMissing = 0;
     for (int i = 0; i < v->miss_format; i++)
         if (strcmp(c->str, v->cmiss[i]) == 0)

@@ -271,16 +271,18 @@ EXPORT int CloseDataset(const char *name)
     return E_OK;
 }
 
-/* The callers free the arrays themselves (FreeCoTaskMem), so these free only what they hold. */
+/* Each frees what the array holds and the array itself. */
 EXPORT int FreeStringArray(char **array, int length)
 {
     for (int i = 0; array && i < length; i++)
         free(array[i]);
+    free(array);
     return E_OK;
 }
 
 EXPORT int FreeDoubleArray(double *array, int length)
 {
+    free(array);
     return E_OK;
 }
 

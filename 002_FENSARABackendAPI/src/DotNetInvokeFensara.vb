@@ -65,7 +65,7 @@ Public Class DotNetInvokeFensara
     End Function
     <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Function GetNumericValue(ByVal varIndex As UInteger, ByRef result As Double, ByRef isMissing As Integer) As Integer
     End Function
-    <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Function GetStringValue(ByVal varIndex As UInteger, ByRef result As IntPtr, ByVal bufferLength As Integer, ByRef isMissing As Integer) As Integer
+    <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Function GetStringValue(ByVal varIndex As UInteger, ByVal result As IntPtr, ByVal bufferLength As Integer, ByRef isMissing As Integer) As Integer
     End Function
     <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Function NextCase() As Integer
     End Function
@@ -1776,11 +1776,10 @@ Public Class DotNetInvokeFensara
         Dim result As Integer = 0
         Dim lengthPtr As Integer
         Dim valuePtrs, labelPtrs As IntPtr
-        valuePtrs = Marshal.AllocCoTaskMem(0)
+        valuePtrs = IntPtr.Zero
         labelPtrs = IntPtr.Zero
         Dim pptrLabel As IntPtr
-        pptrLabel = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(labelPtrs, pptrLabel, True)
+        pptrLabel = IntPtr.Zero
 
         ' The count comes back through lengthPtr and is only trusted when result is 0.
         result = GetNValueLabels(index, valuePtrs, pptrLabel, lengthPtr)
@@ -1816,9 +1815,6 @@ Public Class DotNetInvokeFensara
             ' because the reads above point into them.
             FreeNValueLabels(valuePtrs, pptrLabel, lengthPtr)
         End If
-        ' These frees run on every path, after the lists have been decoded.
-        Marshal.FreeCoTaskMem(valuePtrs)
-        Marshal.FreeCoTaskMem(pptrLabel)
         Return result
     End Function
 
@@ -1833,13 +1829,11 @@ Public Class DotNetInvokeFensara
 
         Dim pPtr As IntPtr
         pPtr = IntPtr.Zero
-        valuePtrs = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(pPtr, valuePtrs, True)
+        valuePtrs = IntPtr.Zero
 
         labelPtrs = IntPtr.Zero
         Dim pPtr2 As IntPtr
-        pPtr2 = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(labelPtrs, pPtr2, True)
+        pPtr2 = IntPtr.Zero
 
         result = GetCValueLabels(index, valuePtrs, pPtr2, lengthPtr)
         If result = 0 Then
@@ -1854,8 +1848,6 @@ Public Class DotNetInvokeFensara
             ' first.
             FreeCValueLabels(valuePtrs, pPtr2, lengthPtr)
         End If
-        Marshal.FreeCoTaskMem(valuePtrs)
-        Marshal.FreeCoTaskMem(pPtr2)
         Return result
     End Function
 
@@ -1964,8 +1956,7 @@ Public Class DotNetInvokeFensara
         Dim pListPtr As IntPtr
         Dim pPtr As IntPtr
         pPtr = IntPtr.Zero
-        pListPtr = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(pPtr, pListPtr, True)
+        pListPtr = IntPtr.Zero
         result = GetFensaraDatasets(pListPtr, length)
         ' On a nonzero result nameList keeps whatever the caller passed.
         If result = 0 Then
@@ -1977,7 +1968,6 @@ Public Class DotNetInvokeFensara
             ' The release follows decoding so the pointers read above are still valid.
             FreeStringArray(pListPtr, length)
         End If
-        Marshal.FreeCoTaskMem(pListPtr)
         Return result
     End Function
 
@@ -1989,8 +1979,7 @@ Public Class DotNetInvokeFensara
         Dim pListPtr As IntPtr
         Dim pPtr As IntPtr
         pPtr = IntPtr.Zero
-        pListPtr = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(pPtr, pListPtr, True)
+        pListPtr = IntPtr.Zero
         result = GetDatastepDatasets(pListPtr, length)
         If result = 0 Then
             ReDim nameList(length - 1)
@@ -1999,7 +1988,6 @@ Public Class DotNetInvokeFensara
             Next
             FreeStringArray(pListPtr, length)
         End If
-        Marshal.FreeCoTaskMem(pListPtr)
         Return result
     End Function
 
@@ -2299,12 +2287,11 @@ Public Class DotNetInvokeFensara
         Dim valueptrs As IntPtr
         Dim dsNamePtr As IntPtr
         dsNamePtr = StringToEncodePtr(dsName)
-        valueptrs = Marshal.AllocCoTaskMem(0)
+        valueptrs = IntPtr.Zero
         Dim labelsa As IntPtr
-        labelsa = Marshal.AllocCoTaskMem(0)
+        labelsa = IntPtr.Zero
         Dim pPtr As IntPtr
         pPtr = IntPtr.Zero
-        Marshal.StructureToPtr(pPtr, labelsa, True)
         result = GetVarNValueLabelInDS(dsNamePtr, index, valueptrs, labelsa, lengthPtr)
         If result = 0 Then
 
@@ -2331,8 +2318,6 @@ Public Class DotNetInvokeFensara
             FreeStringArray(labelsa, lengthPtr)
         End If
         Marshal.FreeHGlobal(dsNamePtr)
-        Marshal.FreeCoTaskMem(valueptrs)
-        Marshal.FreeCoTaskMem(labelsa)
 
         Return result
     End Function
@@ -2349,14 +2334,12 @@ Public Class DotNetInvokeFensara
 
         Dim pTValPtr As IntPtr
 
-        pTValPtr = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(valueptrs, pTValPtr, True)
+        pTValPtr = IntPtr.Zero
 
         Dim pTLabPtr1 As IntPtr
         Dim pPtr As IntPtr
         pPtr = IntPtr.Zero
-        pTLabPtr1 = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(pPtr, pTLabPtr1, True)
+        pTLabPtr1 = IntPtr.Zero
 
         result = GetVarCValueLabelInDS(dsNamePtr, index, pTValPtr, pTLabPtr1, lengthPtr)
 
@@ -2376,8 +2359,6 @@ Public Class DotNetInvokeFensara
         End If
 
         Marshal.FreeHGlobal(dsNamePtr)
-        Marshal.FreeCoTaskMem(pTValPtr)
-        Marshal.FreeCoTaskMem(pTLabPtr1)
         Return result
     End Function
 
@@ -2678,7 +2659,7 @@ Public Class DotNetInvokeFensara
         numOfVars = elemVarNames.Length
         ReDim elemVarNamesPtr(numOfVars - 1)
 
-        For i As UInteger = 0 To numOfVars - 1
+        For i As Integer = 0 To numOfVars - 1
             elemVarNamesPtr(i) = StringToEncodePtr(elemVarNames(i))
         Next i
 
@@ -2690,7 +2671,7 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(mrsetLabelPtr)
         Marshal.FreeHGlobal(mrsetCountedValuePtr)
 
-        For i As UInteger = 0 To numOfVars - 1
+        For i As Integer = 0 To numOfVars - 1
             Marshal.FreeHGlobal(elemVarNamesPtr(i))
         Next i
 
@@ -2938,8 +2919,7 @@ Public Class DotNetInvokeFensara
         Dim numOfNames As Integer
         Dim namePtrs As IntPtr = IntPtr.Zero
         Dim pPtr As IntPtr
-        pPtr = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(namePtrs, pPtr, True)
+        pPtr = IntPtr.Zero
         If (mode = Mode.DS_MODE) Then
             result = GetVarAttributeNames(index, pPtr, numOfNames)
         ElseIf (mode = Mode.PROCDS_MODE) Then
@@ -2960,7 +2940,6 @@ Public Class DotNetInvokeFensara
             ' point into the returned list.
             FreeAttributeNames(pPtr, numOfNames)
         End If
-        Marshal.FreeCoTaskMem(pPtr)
         Return result
     End Function
 
@@ -2976,8 +2955,7 @@ Public Class DotNetInvokeFensara
         ' The attribute name is converted once and used by whichever mode's call runs.
         namePtr = StringToEncodePtr(attrName)
         attPtr = IntPtr.Zero
-        pPtr = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(attPtr, pPtr, True)
+        pPtr = IntPtr.Zero
         If (mode = Mode.DS_MODE) Then
             result = GetVarAttributes(index, namePtr, pPtr, numOfAttr)
         ElseIf (mode = Mode.PROCDS_MODE) Then
@@ -3000,7 +2978,6 @@ Public Class DotNetInvokeFensara
         ' This frees the converted attribute name; it is Nothing-safe because a Nothing attrName
         ' produced IntPtr.Zero.
         Marshal.FreeHGlobal(namePtr)
-        Marshal.FreeCoTaskMem(pPtr)
         Return result
     End Function
 
@@ -3013,8 +2990,7 @@ Public Class DotNetInvokeFensara
         Dim numOfNames As Integer
         Dim namePtrs As IntPtr = IntPtr.Zero
         Dim pPtr As IntPtr
-        pPtr = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(namePtrs, pPtr, True)
+        pPtr = IntPtr.Zero
         If (mode = Mode.DS_MODE) Then
             result = GetDataFileAttributeNames(pPtr, numOfNames)
         ElseIf (mode = Mode.PROCDS_MODE) Then
@@ -3033,7 +3009,6 @@ Public Class DotNetInvokeFensara
             ' The names are released only after each one has been copied.
             FreeAttributeNames(pPtr, numOfNames)
         End If
-        Marshal.FreeCoTaskMem(pPtr)
         Return result
     End Function
 
@@ -3047,8 +3022,7 @@ Public Class DotNetInvokeFensara
         Dim namePtr, attPtr, pPtr As IntPtr
         namePtr = StringToEncodePtr(attrName)
         attPtr = IntPtr.Zero
-        pPtr = Marshal.AllocCoTaskMem(0)
-        Marshal.StructureToPtr(attPtr, pPtr, True)
+        pPtr = IntPtr.Zero
         If (mode = Mode.DS_MODE) Then
             result = GetDataFileAttributes(namePtr, pPtr, numOfAttr)
         ElseIf (mode = Mode.PROCDS_MODE) Then
@@ -3068,7 +3042,6 @@ Public Class DotNetInvokeFensara
             FreeAttributes(pPtr, numOfAttr)
         End If
         Marshal.FreeHGlobal(namePtr)
-        Marshal.FreeCoTaskMem(pPtr)
         Return result
     End Function
 
