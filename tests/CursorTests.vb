@@ -72,6 +72,9 @@ Public Class CursorTests
         Assert.True(Processor.HasCursor())
         cursor.Close()
         Assert.False(Processor.HasCursor())
+        cursor = CType(Processor.GetDataCursorInstance(New Object() {1, 0}), DataCursor)
+        Assert.Equal(New Object() {"a       ", 1.0}, cursor.GetRow())
+        cursor.Close()
     End Sub
 
     <Fact>

@@ -27,6 +27,11 @@ Public Class OutputTests
         table.SetCell(New Object() {New CellText.VarName(0), New CellText.VarValue(1, "b")}, Str("text"))
         table.SetCell(New Object() {Str("r2"), seven}, New CellText.VarName(1))
         table.SetCell(New Object() {Str("r2"), New CellText.VarValue(1, "b")}, New CellText.VarValue(0, 2.5))
+        Dim at() As Object = {Str("r3"), seven}
+        table.SetCell(at, New CellText.Number(1))
+        at(1) = New CellText.VarValue(0, 2.5)
+        table.SetCell(at, New CellText.Number(2))
+        Assert.Equal(CObj(New CellText.Number(1)), table.GetCell(New Object() {Str("r3"), seven}))
         table.Footnotes(New Object() {Str("r2"), seven}, "cell note")
         table.TitleFootnotes("title note")
         rows.DimensionFootnotes("dim note")

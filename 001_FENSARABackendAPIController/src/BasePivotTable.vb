@@ -91,15 +91,15 @@ Partial Public Class BasePivotTable
     End Property
 
     ''' <summary>
-    ''' This is a cache of assigned values keyed by the coordinate array. Setting an existing key
-    ''' replaces its value.
+    ''' This is a cache of assigned values keyed by a copy of the coordinate array. Setting an
+    ''' existing key replaces its value.
     ''' </summary>
     Private Property Cells(ByVal coordinates As Object()) As Object
         Get
             Return _cells.Item(coordinates)
         End Get
         Set(ByVal value As Object)
-            _cells.Add(coordinates, value)
+            _cells.Add(coordinates.Clone(), value)
         End Set
     End Property
 
@@ -154,6 +154,7 @@ Partial Public Class BasePivotTable
         SetFormatSpet(formatSpec, -1)
         _formatSpec = formatSpec
         _formatVarIndex = -1
+        _formatVarName = Nothing
 
         ' A table that is not running still gets the new default. Only errLevel 1055 is left set,
         ' and nothing is thrown.
@@ -189,6 +190,7 @@ Partial Public Class BasePivotTable
             Case Else
                 ' not defaultable
                 varIndex = -1
+                _formatVarName = Nothing
         End Select
 
         SetFormatSpet(formatSpec, varIndex)
@@ -235,6 +237,7 @@ Partial Public Class BasePivotTable
             ' Specs that take no variable ignore varName and keep index -1.
             Case Else
                 ' not defaultable
+                _formatVarName = Nothing
         End Select
 
         SetFormatSpet(formatSpec, varIndex)

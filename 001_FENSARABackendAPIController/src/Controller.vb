@@ -96,8 +96,9 @@ Public Class Dimension
         _categories = New ProcedureInstanceCollection
 
         'Add a dimension to hold the information (leaves)
-        DotNetInvokeFensara.AddDimensionManaged(_table.Outline, _table.Title, _table.TemplateName, _table.IsSplit _
+        fErrCode.errLevel = DotNetInvokeFensara.AddDimensionManaged(_table.Outline, _table.Title, _table.TemplateName, _table.IsSplit _
             , _dimensionName, CType(_place, Int32), _position, _hideName, _hideLabels)
+        If fErrCode.IsError() Then Throw New Controller.ErrorCode.FensaraException(Me.fErrCode)
 
     End Sub
 

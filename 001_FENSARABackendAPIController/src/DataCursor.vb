@@ -386,7 +386,7 @@ Public Class DataCursor : Inherits BaseCursor
         Dim appendLen As Integer = append.Length
 
         ReDim Preserve fIndexSet(preIndexLen + appendLen - 1)
-        Array.ConstrainedCopy(append, 0, fIndexSet, preVarLen, append.Length)
+        Array.ConstrainedCopy(append, 0, fIndexSet, preIndexLen, append.Length)
 
         ReDim Preserve fVarSet(preVarLen + appendLen - 1)
 

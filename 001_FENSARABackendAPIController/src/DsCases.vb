@@ -263,8 +263,11 @@ Public Class DsCases
     ''' </exception>
     Public Overloads Sub Insert(ByVal rowIndex As Integer, ByVal array As Array)
 
-        ' The blank row is inserted before the array is validated, so a null or multi-dimensional
-        ' array still leaves a new default row in the dataset when 1001 is thrown.
+        ' A null or multi-dimensional array is rejected with 1001 before the blank row is inserted.
+        If array Is Nothing OrElse array.Rank <> 1 Then
+            fErrCode.errLevel = 1001
+            Throw New FensaraException(fErrCode)
+        End If
         Me.Insert(rowIndex)
 
         Me(rowIndex) = array

@@ -99,14 +99,14 @@ Public Class Processor
         Dim commandLine As String
         Dim f As IO.FileStream
 
-        'Verify the procedures by trying to open the procedure output file.
-        f = File.Open(filename, FileMode.OpenOrCreate, FileAccess.ReadWrite)
-        f.Close()
-
         If (filename Is Nothing) Then
             fErrCode.errLevel = 1004
             Throw New ArgumentNullException()
         End If
+
+        'Verify the procedures by trying to open the procedure output file.
+        f = File.Open(filename, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        f.Close()
 
         ' Example: a filename of "out.spv" gives the command line "-out out.spv". The name is
         ' passed without quotes.
@@ -191,8 +191,9 @@ Public Class Processor
             Throw New ArgumentNullException()
         End If
 
-        ' Only one-dimensional arrays are accepted; any higher rank is reported as 1003.
-        If (cmdLines.Rank > 1) Then
+        ' Only one-dimensional arrays that hold a command are accepted; an empty array or any
+        ' higher rank is reported as 1003.
+        If (cmdLines.Rank > 1 OrElse cmdLines.Length = 0) Then
             'bad argument: Wrong Array dimension
             fErrCode.errLevel = 1003
             If fErrCode.IsError() Then
@@ -1474,6 +1475,8 @@ Public Class Processor
             fErrCode.errLevel = 9
             Throw (New ErrorCode.FensaraException(fErrCode))
         End If
+        ' Boxed Integers in an Object array are copied into the Integer array that the cursors take.
+        If indexSet IsNot Nothing Then indexSet = indexSet.Cast(Of Integer)().ToArray()
         Select Case accessType
             Case CursorAccess.Read
                 Processor.fCur = New DataCursor(CType((indexSet), Integer()), fErrCode)

@@ -216,7 +216,7 @@ Namespace CellText
         ''' Two VarValues are equal only when both the stored value and the variable index match.
         ''' </summary>
         Friend Overloads Function Equals(ByVal obj As VarValue) As Boolean
-            If (obj._value = _value) Then
+            If (Object.Equals(obj._value, _value)) Then
                 If (obj._index = _index) Then
                     Return True
                 End If

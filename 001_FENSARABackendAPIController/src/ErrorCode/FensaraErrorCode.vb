@@ -99,7 +99,10 @@ Friend Class FensaraErrorCode
         regKey = Registry.LocalMachine?.OpenSubKey(regPath)
         ' Empty means no registry entry, and the caller then falls back to the embedded resource.
         GeErrorDir = String.Empty
-        If regKey IsNot Nothing Then GeErrorDir = regKey.GetValue("").ToString + "\lang\en\"
+        If regKey IsNot Nothing Then
+            If regKey.GetValue("") IsNot Nothing Then GeErrorDir = regKey.GetValue("").ToString + "\lang\en\"
+            regKey.Close()
+        End If
     End Function
 
     ''' <summary>
@@ -164,11 +167,13 @@ Friend Class FensaraErrorCode
             Dim sepRecordChar() As Char = {"["c, "]"c, ":"c}
 
             ' Records are split on CR only. With CRLF text, the LF stays in front of the next '['
-            ' and is not part of the key. Every piece must contain '[', ']' and ':' with a whole
-            ' number in between, otherwise Substring or Parse throws and the whole load fails.
+            ' and is not part of the key. Blank pieces, such as the one after a final line break,
+            ' are skipped. Every other piece must contain '[', ']' and ':' with a whole number in
+            ' between, otherwise Substring or Parse throws and the whole load fails.
             errRecordTextArr = data.Split(CChar(vbCr))
 
             For Each rec As String In errRecordTextArr
+                If rec.Trim.Length = 0 Then Continue For
                 Dim left As Integer = rec.IndexOf(sepRecordChar(0))
                 Dim middle As Integer = rec.IndexOf(sepRecordChar(1))
                 Dim right As Integer = rec.IndexOf(sepRecordChar(2))
