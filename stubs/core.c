@@ -177,13 +177,6 @@ static char **str_array(const strlist *l)
     return a;
 }
 
-static void free_strings(char **a, int n)
-{
-    for (int i = 0; a && i < n; i++)
-        free(a[i]);
-    free(a);
-}
-
 EXPORT unsigned int GetVariableCount(int *err)
 {
     *err = S.running ? E_OK : E_NOT_RUNNING;
@@ -301,7 +294,7 @@ EXPORT int GetNValueLabels(int index, double **values, char ***labels, int *n)
 EXPORT int FreeNValueLabels(double *values, char **labels, int n)
 {
     free(values);
-    free_strings(labels, n);
+    FreeStringArray(labels, n);
     return E_OK;
 }
 
@@ -323,8 +316,8 @@ EXPORT int GetCValueLabels(int index, char ***values, char ***labels, int *n)
 
 EXPORT int FreeCValueLabels(char **values, char **labels, int n)
 {
-    free_strings(values, n);
-    free_strings(labels, n);
+    FreeStringArray(values, n);
+    FreeStringArray(labels, n);
     return E_OK;
 }
 
@@ -364,13 +357,13 @@ EXPORT int GetVarAttributes(int index, const char *attrName, char ***values, int
 
 EXPORT int FreeAttributeNames(char **names, int n)
 {
-    free_strings(names, n);
+    FreeStringArray(names, n);
     return E_OK;
 }
 
 EXPORT int FreeAttributes(char **values, int n)
 {
-    free_strings(values, n);
+    FreeStringArray(values, n);
     return E_OK;
 }
 

@@ -195,4 +195,7 @@ strlist *GetMultiResponseSetNames(int *err);
 void GetMultiResponseSet(const char *name, char **label, int *code, char **counted,
                          int *type, strlist **vars, int *err);
 
+/* The data step's release of a string array (datastep.c), which core.c's Free calls share. */
+int FreeStringArray(char **array, int length);
+
 #endif

@@ -1775,9 +1775,8 @@ Public Class DotNetInvokeFensara
     Public Shared Function GetNValueLabelsManaged(ByVal index As Integer, ByRef values() As Double, ByRef labels() As String) As Integer
         Dim result As Integer = 0
         Dim lengthPtr As Integer
-        Dim valuePtrs, labelPtrs As IntPtr
+        Dim valuePtrs As IntPtr
         valuePtrs = IntPtr.Zero
-        labelPtrs = IntPtr.Zero
         Dim pptrLabel As IntPtr
         pptrLabel = IntPtr.Zero
 
@@ -1825,13 +1824,10 @@ Public Class DotNetInvokeFensara
     Public Shared Function GetCValueLabelsManaged(ByVal index As Integer, ByRef values() As String, ByRef labels() As String) As Integer
         Dim result As Integer = 0
         Dim lengthPtr As Integer
-        Dim valuePtrs, labelPtrs As IntPtr
+        Dim valuePtrs As IntPtr
 
-        Dim pPtr As IntPtr
-        pPtr = IntPtr.Zero
         valuePtrs = IntPtr.Zero
 
-        labelPtrs = IntPtr.Zero
         Dim pPtr2 As IntPtr
         pPtr2 = IntPtr.Zero
 
@@ -1954,8 +1950,6 @@ Public Class DotNetInvokeFensara
     Public Shared Function GetFensaraDatasetsManaged(ByRef nameList() As String) As Integer
         Dim result, length As Integer
         Dim pListPtr As IntPtr
-        Dim pPtr As IntPtr
-        pPtr = IntPtr.Zero
         pListPtr = IntPtr.Zero
         result = GetFensaraDatasets(pListPtr, length)
         ' On a nonzero result nameList keeps whatever the caller passed.
@@ -1977,8 +1971,6 @@ Public Class DotNetInvokeFensara
     Public Shared Function GetDatastepDatasetsManaged(ByRef nameList() As String) As Integer
         Dim result, length As Integer
         Dim pListPtr As IntPtr
-        Dim pPtr As IntPtr
-        pPtr = IntPtr.Zero
         pListPtr = IntPtr.Zero
         result = GetDatastepDatasets(pListPtr, length)
         If result = 0 Then
@@ -2290,8 +2282,6 @@ Public Class DotNetInvokeFensara
         valueptrs = IntPtr.Zero
         Dim labelsa As IntPtr
         labelsa = IntPtr.Zero
-        Dim pPtr As IntPtr
-        pPtr = IntPtr.Zero
         result = GetVarNValueLabelInDS(dsNamePtr, index, valueptrs, labelsa, lengthPtr)
         If result = 0 Then
 
@@ -2328,7 +2318,6 @@ Public Class DotNetInvokeFensara
     Public Shared Function GetVarCValueLabelInDSManaged(ByVal dsName As String, ByVal index As Integer, ByRef values() As String, ByRef labels() As String) As Integer
         Dim result As Integer = 0
         Dim lengthPtr As Integer
-        Dim valueptrs As IntPtr = IntPtr.Zero
         Dim dsNamePtr As IntPtr = IntPtr.Zero
         dsNamePtr = StringToEncodePtr(dsName)
 
@@ -2337,8 +2326,6 @@ Public Class DotNetInvokeFensara
         pTValPtr = IntPtr.Zero
 
         Dim pTLabPtr1 As IntPtr
-        Dim pPtr As IntPtr
-        pPtr = IntPtr.Zero
         pTLabPtr1 = IntPtr.Zero
 
         result = GetVarCValueLabelInDS(dsNamePtr, index, pTValPtr, pTLabPtr1, lengthPtr)
@@ -2917,7 +2904,6 @@ Public Class DotNetInvokeFensara
     Private Shared Function GetVarAttributeNamesAll(ByVal index As Integer, ByRef name() As String, ByVal mode As Mode) As Integer
         Dim result As Integer = 0
         Dim numOfNames As Integer
-        Dim namePtrs As IntPtr = IntPtr.Zero
         Dim pPtr As IntPtr
         pPtr = IntPtr.Zero
         If (mode = Mode.DS_MODE) Then
@@ -2951,10 +2937,9 @@ Public Class DotNetInvokeFensara
     Private Shared Function GetVarAttributesAll(ByVal index As Integer, ByVal attrName As String, ByRef attr() As String, ByVal mode As Mode) As Integer
         Dim result As Integer = 0
         Dim numOfAttr As Integer
-        Dim namePtr, attPtr, pPtr As IntPtr
+        Dim namePtr, pPtr As IntPtr
         ' The attribute name is converted once and used by whichever mode's call runs.
         namePtr = StringToEncodePtr(attrName)
-        attPtr = IntPtr.Zero
         pPtr = IntPtr.Zero
         If (mode = Mode.DS_MODE) Then
             result = GetVarAttributes(index, namePtr, pPtr, numOfAttr)
@@ -2988,7 +2973,6 @@ Public Class DotNetInvokeFensara
     Private Shared Function GetDataFileAttributeNamesAll(ByRef name() As String, ByVal mode As Mode) As Integer
         Dim result As Integer = 0
         Dim numOfNames As Integer
-        Dim namePtrs As IntPtr = IntPtr.Zero
         Dim pPtr As IntPtr
         pPtr = IntPtr.Zero
         If (mode = Mode.DS_MODE) Then
@@ -3019,9 +3003,8 @@ Public Class DotNetInvokeFensara
     Private Shared Function GetDataFileAttributesAll(ByVal attrName As String, ByRef attr() As String, ByVal mode As Mode) As Integer
         Dim result As Integer = 0
         Dim numOfAttr As Integer
-        Dim namePtr, attPtr, pPtr As IntPtr
+        Dim namePtr, pPtr As IntPtr
         namePtr = StringToEncodePtr(attrName)
-        attPtr = IntPtr.Zero
         pPtr = IntPtr.Zero
         If (mode = Mode.DS_MODE) Then
             result = GetDataFileAttributes(namePtr, pPtr, numOfAttr)

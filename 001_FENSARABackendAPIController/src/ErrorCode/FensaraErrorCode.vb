@@ -100,7 +100,8 @@ Friend Class FensaraErrorCode
         ' Empty means no registry entry, and the caller then falls back to the embedded resource.
         GeErrorDir = String.Empty
         If regKey IsNot Nothing Then
-            If regKey.GetValue("") IsNot Nothing Then GeErrorDir = regKey.GetValue("").ToString + "\lang\en\"
+            Dim dir As Object = regKey.GetValue("")
+            If dir IsNot Nothing Then GeErrorDir = dir.ToString + "\lang\en\"
             regKey.Close()
         End If
     End Function
