@@ -151,7 +151,7 @@ Partial Public Class BasePivotTable
         End Select
 
         ' The engine is told first, so a failing call leaves the stored default unchanged.
-        SetFormatSpet(formatSpec, -1)
+        SetFormatSpec(formatSpec, -1)
         _formatSpec = formatSpec
         _formatVarIndex = -1
         _formatVarName = Nothing
@@ -193,7 +193,7 @@ Partial Public Class BasePivotTable
                 _formatVarName = Nothing
         End Select
 
-        SetFormatSpet(formatSpec, varIndex)
+        SetFormatSpec(formatSpec, varIndex)
         _formatSpec = formatSpec
         _formatVarIndex = varIndex
 
@@ -240,7 +240,7 @@ Partial Public Class BasePivotTable
                 _formatVarName = Nothing
         End Select
 
-        SetFormatSpet(formatSpec, varIndex)
+        SetFormatSpec(formatSpec, varIndex)
         _formatSpec = formatSpec
         _formatVarIndex = varIndex
 
@@ -317,7 +317,7 @@ Partial Public Class BasePivotTable
         For i As Integer = 0 To _dimensions.Count - 2 ' except the last one
             ' If the position is ahead of newdimension's, it'll be advanced 1 step ahead.
             If place = _dimensions(i).DimPlace Then
-                _dimensions(i).PromotPosition()
+                _dimensions(i).PromotePosition()
             End If
         Next
 
@@ -365,7 +365,7 @@ Partial Public Class BasePivotTable
         For i As Integer = 0 To _dimensions.Count - 2 '  except the last one
             ' If the position is ahead of this dim's, that dim will be moved to ahead.
             If place = _dimensions(i).DimPlace AndAlso position <= _dimensions(i).Position Then
-                _dimensions(i).PromotPosition()
+                _dimensions(i).PromotePosition()
             End If
         Next
 
@@ -838,7 +838,7 @@ Partial Public Class BasePivotTable
         ' format is sent before the value. The table default is sent again afterwards, so later
         ' cells do not inherit it.
         If (CType(-1, FormatSpec) <> cell.FormatSpec) Then
-            SetFormatSpet(cell.FormatSpec, cell.VariableIndex)
+            SetFormatSpec(cell.FormatSpec, cell.VariableIndex)
         End If
 
         fErrCode.Reset()
@@ -850,9 +850,9 @@ Partial Public Class BasePivotTable
         ' A one-element spec has no variable index, so -1 is passed, as the default-spec setters
         ' do for specs that take no variable.
         If spec.Length = 1 Then
-            SetFormatSpet(CType(spec(0), FormatSpec), -1)
+            SetFormatSpec(CType(spec(0), FormatSpec), -1)
         Else
-            SetFormatSpet(CType(spec(0), FormatSpec), CType(spec(1), Integer))
+            SetFormatSpec(CType(spec(0), FormatSpec), CType(spec(1), Integer))
         End If
     End Sub
 
@@ -902,7 +902,7 @@ Partial Public Class BasePivotTable
     ''' IsDefined rejects numbers outside the enum, so the -1 "no format" marker never reaches the
     ''' engine. Only Mean, Variable, StdDev, Difference and Sum pass varIndex on.
     ''' </summary>
-    Friend Sub SetFormatSpet(ByVal format As FormatSpec, ByVal varIndex As Integer)
+    Friend Sub SetFormatSpec(ByVal format As FormatSpec, ByVal varIndex As Integer)
         ' This function requires that the table has not yet been written.
 
         If (FormatSpec.IsDefined(GetType(FormatSpec), format)) Then

@@ -253,7 +253,7 @@ Public Class Dimension
 
         ' The footnote is addressed by the same outline, title, template, split flag, name,
         ' place, position and hide flags used when the dimension was added. After
-        ' PromotPosition, the new position is the one sent.
+        ' PromotePosition, the new position is the one sent.
         fErrCode.errLevel = DotNetInvokeFensara.AddDimFootnotesManaged(_table.Outline, _table.Title, _table.TemplateName, _table.IsSplit _
                     , _dimensionName, CType(_place, Int32), _position, _hideName, _hideLabels, footnotes)
         If fErrCode.IsError() Then
@@ -397,7 +397,7 @@ Public Class Dimension
         ' A category without a format spec leaves the table's current format as it is before
         ' the back-end call.
         If category.FormatSpec <> -1 Then
-            _table.SetFormatSpet(category.FormatSpec, category.VariableIndex)
+            _table.SetFormatSpec(category.FormatSpec, category.VariableIndex)
         End If
 
         fErrCode.Reset()
@@ -413,9 +413,9 @@ Public Class Dimension
         ' after the category has been added.
         Dim obj As Object() = _table.GetFormatSpec()
         If obj.Length = 1 Then
-            _table.SetFormatSpet(CType(obj(0), FormatSpec), -1)
+            _table.SetFormatSpec(CType(obj(0), FormatSpec), -1)
         Else
-            _table.SetFormatSpet(CType(obj(0), FormatSpec), CInt(obj(1)))
+            _table.SetFormatSpec(CType(obj(0), FormatSpec), CInt(obj(1)))
         End If
 
     End Sub
@@ -479,7 +479,7 @@ Public Class Dimension
     ''' Every later back-end call from this dimension, including footnotes and categories, sends
     ''' the new position.
     ''' </summary>
-    Friend Sub PromotPosition()
+    Friend Sub PromotePosition()
         _position += 1
     End Sub
 

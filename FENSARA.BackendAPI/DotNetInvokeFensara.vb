@@ -411,14 +411,14 @@ Public Class DotNetInvokeFensara
     End Function
 
     <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Sub GetMultiResponseSet(ByVal mrsetName As IntPtr, ByRef mrsetLabel As IntPtr, ByRef mrsetCodeAs As Integer, _
-                                    ByRef mrsetCountedValueas As IntPtr, ByRef mrsetDataType As Integer, ByRef elemVarNames As IntPtr, ByRef errLevel As Integer)
+                                    ByRef mrsetCountedValue As IntPtr, ByRef mrsetDataType As Integer, ByRef elemVarNames As IntPtr, ByRef errLevel As Integer)
     End Sub
 
     <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Function GetMultiResponseSetNamesInProcDS(ByRef errLevel As Integer) As IntPtr
     End Function
 
     <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Sub GetMultiResponseSetInProcDS(ByVal mrsetName As IntPtr, ByRef mrsetLabel As IntPtr, ByRef mrsetCodeAs As Integer, _
-                                    ByRef mrsetCountedValueas As IntPtr, ByRef mrsetDataType As Integer, ByRef elemVarNames As IntPtr, ByRef errLevel As Integer)
+                                    ByRef mrsetCountedValue As IntPtr, ByRef mrsetDataType As Integer, ByRef elemVarNames As IntPtr, ByRef errLevel As Integer)
     End Sub
 
     <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Sub FreeString(ByVal str As IntPtr)
@@ -432,7 +432,7 @@ Public Class DotNetInvokeFensara
     End Function
 
     <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Sub GetMultiResponseSetInDS(ByVal dsName As IntPtr, ByVal mrsetName As IntPtr, ByRef mrsetLabel As IntPtr, ByRef mrsetCodeAs As Integer, _
-                                    ByRef mrsetCountedValueas As IntPtr, ByRef mrsetDataType As Integer, ByRef elemVarNames As IntPtr, ByRef errLevel As Integer)
+                                    ByRef mrsetCountedValue As IntPtr, ByRef mrsetDataType As Integer, ByRef elemVarNames As IntPtr, ByRef errLevel As Integer)
     End Sub
 
     <DllImport("spssxd.dll", CallingConvention:=CallingConvention.Cdecl)> Private Shared Function SetDataFileAttributesInDS(ByVal dsName As IntPtr, ByVal attrName As IntPtr, ByVal attributes() As IntPtr, ByVal length As Integer) As Integer
@@ -2552,16 +2552,16 @@ Public Class DotNetInvokeFensara
         Return GetMultiResponseSetNamesAll(names, Mode.DS_MODE)
     End Function
 
-    Public Shared Function GetMultiResponseSetManaged(ByVal mrsetName As String, ByRef mrsetLabel As String, ByRef mrsetCodeAs As Integer, ByRef mrsetCountedValueas As String, ByRef mrsetDataType As Integer, ByRef elemVarNames() As String) As Integer
-        Return GetMultiResponseSetAll(mrsetName, mrsetLabel, mrsetCodeAs, mrsetCountedValueas, mrsetDataType, elemVarNames, Mode.DS_MODE)
+    Public Shared Function GetMultiResponseSetManaged(ByVal mrsetName As String, ByRef mrsetLabel As String, ByRef mrsetCodeAs As Integer, ByRef mrsetCountedValue As String, ByRef mrsetDataType As Integer, ByRef elemVarNames() As String) As Integer
+        Return GetMultiResponseSetAll(mrsetName, mrsetLabel, mrsetCodeAs, mrsetCountedValue, mrsetDataType, elemVarNames, Mode.DS_MODE)
     End Function
 
     Public Shared Function GetMultiResponseSetNamesInProcDSManaged(ByRef names() As String) As Integer
         Return GetMultiResponseSetNamesAll(names, Mode.PROCDS_MODE)
     End Function
 
-    Public Shared Function GetMultiResponseSetInProcDSManaged(ByVal mrsetName As String, ByRef mrsetLabel As String, ByRef mrsetCodeAs As Integer, ByRef mrsetCountedValueas As String, ByRef mrsetDataType As Integer, ByRef elemVarNames() As String) As Integer
-        Return GetMultiResponseSetAll(mrsetName, mrsetLabel, mrsetCodeAs, mrsetCountedValueas, mrsetDataType, elemVarNames, Mode.PROCDS_MODE)
+    Public Shared Function GetMultiResponseSetInProcDSManaged(ByVal mrsetName As String, ByRef mrsetLabel As String, ByRef mrsetCodeAs As Integer, ByRef mrsetCountedValue As String, ByRef mrsetDataType As Integer, ByRef elemVarNames() As String) As Integer
+        Return GetMultiResponseSetAll(mrsetName, mrsetLabel, mrsetCodeAs, mrsetCountedValue, mrsetDataType, elemVarNames, Mode.PROCDS_MODE)
     End Function
 
     Public Shared Function GetDataFileAttributeNamesInDSManaged(ByVal dsName As String, ByRef name() As String) As Integer
@@ -2584,10 +2584,10 @@ Public Class DotNetInvokeFensara
         Return GetMultiResponseSetNamesAll(names, Mode.DATASTEP_MODE)
     End Function
 
-    Public Shared Function GetMultiResponseSetInDSManaged(ByVal dsName As String, ByVal mrsetName As String, ByRef mrsetLabel As String, ByRef mrsetCodeAs As Integer, ByRef mrsetCountedValueas As String, ByRef mrsetDataType As Integer, ByRef elemVarNames() As String) As Integer
+    Public Shared Function GetMultiResponseSetInDSManaged(ByVal dsName As String, ByVal mrsetName As String, ByRef mrsetLabel As String, ByRef mrsetCodeAs As Integer, ByRef mrsetCountedValue As String, ByRef mrsetDataType As Integer, ByRef elemVarNames() As String) As Integer
         ' Set first, since GetMultiResponseSetAll converts DsDatasetName for the InDS call.
         DsDatasetName = dsName
-        Return GetMultiResponseSetAll(mrsetName, mrsetLabel, mrsetCodeAs, mrsetCountedValueas, mrsetDataType, elemVarNames, Mode.DATASTEP_MODE)
+        Return GetMultiResponseSetAll(mrsetName, mrsetLabel, mrsetCodeAs, mrsetCountedValue, mrsetDataType, elemVarNames, Mode.DATASTEP_MODE)
     End Function
 
     ''' <summary>
@@ -3067,22 +3067,22 @@ Public Class DotNetInvokeFensara
     ''' The label, counted value and element names are only assigned when errLevel is 0. mrsetCodeAs
     ''' and mrsetDataType are written by the native call directly, even on error.
     ''' </summary>
-    Private Shared Function GetMultiResponseSetAll(ByVal mrsetName As String, ByRef mrsetLabel As String, ByRef mrsetCodeAs As Integer, ByRef mrsetCountedValueas As String, ByRef mrsetDataType As Integer, ByRef elemVarNames() As String, ByVal mode As Mode) As Integer
+    Private Shared Function GetMultiResponseSetAll(ByVal mrsetName As String, ByRef mrsetLabel As String, ByRef mrsetCodeAs As Integer, ByRef mrsetCountedValue As String, ByRef mrsetDataType As Integer, ByRef elemVarNames() As String, ByVal mode As Mode) As Integer
         Dim errLevel As Integer
-        Dim elemVarNamesPtr, mrsetLabelPtr, mrsetCountedValueasPtr As IntPtr
+        Dim elemVarNamesPtr, mrsetLabelPtr, mrsetCountedValuePtr As IntPtr
         Dim numOfVars As Integer
 
         Dim mrsetNamePtr As IntPtr
         mrsetNamePtr = StringToEncodePtr(mrsetName)
 
         If (mode = Mode.DS_MODE) Then
-            GetMultiResponseSet(mrsetNamePtr, mrsetLabelPtr, mrsetCodeAs, mrsetCountedValueasPtr, mrsetDataType, elemVarNamesPtr, errLevel)
+            GetMultiResponseSet(mrsetNamePtr, mrsetLabelPtr, mrsetCodeAs, mrsetCountedValuePtr, mrsetDataType, elemVarNamesPtr, errLevel)
         ElseIf (mode = Mode.PROCDS_MODE) Then
-            GetMultiResponseSetInProcDS(mrsetNamePtr, mrsetLabelPtr, mrsetCodeAs, mrsetCountedValueasPtr, mrsetDataType, elemVarNamesPtr, errLevel)
+            GetMultiResponseSetInProcDS(mrsetNamePtr, mrsetLabelPtr, mrsetCodeAs, mrsetCountedValuePtr, mrsetDataType, elemVarNamesPtr, errLevel)
         ElseIf (mode = Mode.DATASTEP_MODE) Then
             Dim dsNamePtr As IntPtr
             dsNamePtr = StringToEncodePtr(DsDatasetName)
-            GetMultiResponseSetInDS(dsNamePtr, mrsetNamePtr, mrsetLabelPtr, mrsetCodeAs, mrsetCountedValueasPtr, mrsetDataType, elemVarNamesPtr, errLevel)
+            GetMultiResponseSetInDS(dsNamePtr, mrsetNamePtr, mrsetLabelPtr, mrsetCodeAs, mrsetCountedValuePtr, mrsetDataType, elemVarNamesPtr, errLevel)
             Marshal.FreeHGlobal(dsNamePtr)
         End If
 
@@ -3092,7 +3092,7 @@ Public Class DotNetInvokeFensara
         ' On error none of the pointer outputs are decoded or freed.
         If errLevel = 0 Then
             mrsetLabel = EncodePtrToString(mrsetLabelPtr)
-            mrsetCountedValueas = EncodePtrToString(mrsetCountedValueasPtr)
+            mrsetCountedValue = EncodePtrToString(mrsetCountedValuePtr)
             numOfVars = GetStringListLength(elemVarNamesPtr)
             If (numOfVars > 0) Then
                 ' elemVarNames is only resized when the set has at least one element, so with an
@@ -3105,7 +3105,7 @@ Public Class DotNetInvokeFensara
             ' The label and counted value are freed with FreeString, and the element list with
             ' RemoveStringList, each only after being decoded.
             FreeString(mrsetLabelPtr)
-            FreeString(mrsetCountedValueasPtr)
+            FreeString(mrsetCountedValuePtr)
             RemoveStringList(elemVarNamesPtr)
         Else
             ' Error happens. Do nothing

@@ -75,7 +75,7 @@ Namespace CellText
                 _value = CDbl(value)
             End If
 
-            ' -1 marks "no format spec" and "no variable". ExSetCategory skips SetFormatSpet for a
+            ' -1 marks "no format spec" and "no variable". ExSetCategory skips SetFormatSpec for a
             ' FormatSpec of -1.
             _formatSpec = -1
             _varIndex = -1

@@ -87,7 +87,7 @@ Friend Class FensaraErrorCode
     ''' <summary>
     ''' get the directory that has messages.vbp via registry
     ''' </summary>
-    Private Shared Function GeErrorDir() As String
+    Private Shared Function GetErrorDir() As String
         Dim regKey As RegistryKey
         Dim regPath As String
         Dim versionLab As String
@@ -98,10 +98,10 @@ Friend Class FensaraErrorCode
         regPath = "SOFTWARE\FENSARA\FENSARA-NET " + versionLab + "\FENSARA"
         regKey = Registry.LocalMachine?.OpenSubKey(regPath)
         ' Empty means no registry entry, and the caller then falls back to the embedded resource.
-        GeErrorDir = String.Empty
+        GetErrorDir = String.Empty
         If regKey IsNot Nothing Then
             Dim dir As Object = regKey.GetValue("")
-            If dir IsNot Nothing Then GeErrorDir = dir.ToString + "\lang\en\"
+            If dir IsNot Nothing Then GetErrorDir = dir.ToString + "\lang\en\"
             regKey.Close()
         End If
     End Function
@@ -138,7 +138,7 @@ Friend Class FensaraErrorCode
         Dim errRecordTextArr() As String
         Dim okDic, errorDic, warningDic As Dictionary(Of Integer, String)
         '从messages.netplugin.vbp中获取错误信息
-        Dim filestr As String = GeErrorDir()
+        Dim filestr As String = GetErrorDir()
 
         If filestr <> String.Empty Then    '如果能获取messages.netplugin.vbp文件的地址
             filestr = filestr + ErrFileName
