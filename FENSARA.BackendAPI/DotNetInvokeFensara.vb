@@ -718,37 +718,37 @@ Public Class DotNetInvokeFensara
     End Sub
 
     Public Shared Function SubmitManaged(ByVal command As String, ByVal length As Integer) As Integer
-        Dim commandStr As IntPtr
-        commandStr = StringToEncodePtr(command)
+        Dim commandPtr As IntPtr
+        commandPtr = StringToEncodePtr(command)
         ' The backend gets the encoded byte count from localeStringLength, not a character count,
         ' because the two differ once a character needs more than one byte. For example, "é" is 1
         ' character but 2 bytes in UTF-8, so a 10-character command containing it is sent as 11
         ' bytes.
-        Dim result As Integer = Submit(commandStr, localeStringLength)
-        Marshal.FreeHGlobal(commandStr)
+        Dim result As Integer = Submit(commandPtr, localeStringLength)
+        Marshal.FreeHGlobal(commandPtr)
         Return result
     End Function
 
     Public Shared Function QueueCommandPartManaged(ByVal line As String, ByVal length As Integer) As Integer
         Dim result As Integer
-        Dim commandLinePart As IntPtr
-        commandLinePart = StringToEncodePtr(line)
+        Dim linePtr As IntPtr
+        linePtr = StringToEncodePtr(line)
 
         ' As in SubmitManaged, the length passed is the byte count of this line as encoded, read
         ' before any other string is converted.
-        result = QueueCommandPart(commandLinePart, localeStringLength)
-        Marshal.FreeHGlobal(commandLinePart)
+        result = QueueCommandPart(linePtr, localeStringLength)
+        Marshal.FreeHGlobal(linePtr)
         Return result
     End Function
 
     Public Shared Function PostFensaraOutputManaged(ByVal text As String, ByVal length As Integer) As Integer
         Dim result As Integer
-        Dim commandText As IntPtr
-        commandText = StringToEncodePtr(text)
+        Dim textPtr As IntPtr
+        textPtr = StringToEncodePtr(text)
         ' The byte count comes from localeStringLength of this text's own conversion, so multibyte
         ' characters are counted in bytes.
-        result = PostFensaraOutput(commandText, localeStringLength)
-        Marshal.FreeHGlobal(commandText)
+        result = PostFensaraOutput(textPtr, localeStringLength)
+        Marshal.FreeHGlobal(textPtr)
         Return result
     End Function
     Public Shared Function GetVariableCountManaged(ByRef errLevel As Integer) As UInteger
@@ -827,7 +827,7 @@ Public Class DotNetInvokeFensara
     ''' </summary>
     Public Shared Function EvaluateXPathManaged(ByVal handle As String, ByVal context As String, ByVal expression As String, ByRef errLevel As Integer) As String()
         Dim result() As String = Nothing
-        Dim role As IntPtr
+        Dim listHandle As IntPtr
         Dim handlePtr As IntPtr
         handlePtr = StringToEncodePtr(handle)
         Dim contextPtr As IntPtr
@@ -836,7 +836,7 @@ Public Class DotNetInvokeFensara
         expressPtr = StringToEncodePtr(expression)
         ' The three input buffers can be freed right after this call, because the result list is a
         ' separate object returned by the backend.
-        role = EvaluateXPath(handlePtr, contextPtr, expressPtr, errLevel)
+        listHandle = EvaluateXPath(handlePtr, contextPtr, expressPtr, errLevel)
         Marshal.FreeHGlobal(handlePtr)
         Marshal.FreeHGlobal(contextPtr)
         Marshal.FreeHGlobal(expressPtr)
@@ -844,16 +844,16 @@ Public Class DotNetInvokeFensara
         ' The list length is only queried when evaluation succeeded.
         If (errLevel = 0) Then
             Dim listLength As Integer
-            listLength = GetStringListLength(role)
+            listLength = GetStringListLength(listHandle)
             If ((errLevel = 0) And (listLength > 0)) Then ' That is no error and one string member found at least.
                 ReDim result(listLength - 1)
                 For i As Integer = 0 To (result.Length - 1)
-                    result(i) = EncodePtrToString(GetStringFromList(role, i))
+                    result(i) = EncodePtrToString(GetStringFromList(listHandle, i))
                 Next
             End If
             ' The list is released only when the evaluation succeeded, and only after each string
             ' has been decoded into a managed string.
-            RemoveStringList(role)
+            RemoveStringList(listHandle)
         End If
 
         ' result is still Nothing here unless a non-empty list was read.
@@ -883,19 +883,19 @@ Public Class DotNetInvokeFensara
     Public Shared Function GetHandleListManaged(ByRef errLevel As Integer) As String()
         ' ReDim below replaces this only when at least one handle exists.
         Dim result(-1) As String ' The empty list
-        Dim role As IntPtr
-        role = GetHandleList(errLevel)
+        Dim listHandle As IntPtr
+        listHandle = GetHandleList(errLevel)
 
         If (errLevel = 0) Then
             Dim listLength As Integer
-            listLength = GetStringListLength(role)
+            listLength = GetStringListLength(listHandle)
             If ((errLevel = 0) And (listLength > 0)) Then ' No error and one string member found at least.
                 ReDim result(listLength - 1)
                 For i As Integer = 0 To (result.Length - 1)
-                    result(i) = EncodePtrToString(GetStringFromList(role, i))
+                    result(i) = EncodePtrToString(GetStringFromList(listHandle, i))
                 Next
             End If
-            RemoveStringList(role)
+            RemoveStringList(listHandle)
         End If
 
         Return result
@@ -1266,19 +1266,19 @@ Public Class DotNetInvokeFensara
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
-        Dim variablePtr As IntPtr
+        Dim valPtr As IntPtr
 
         outLinePtr = StringToEncodePtr(outLine)
         titlePtr = StringToEncodePtr(title)
         templateNamePtr = StringToEncodePtr(templateName)
         dimNamePtr = StringToEncodePtr(dimName)
-        variablePtr = StringToEncodePtr(ch)
-        result = AddVarValueStringCategory(outLinePtr, titlePtr, templateNamePtr, isSplit, dimNamePtr, place, position, hideName, hideLabels, category, variablePtr)
+        valPtr = StringToEncodePtr(ch)
+        result = AddVarValueStringCategory(outLinePtr, titlePtr, templateNamePtr, isSplit, dimNamePtr, place, position, hideName, hideLabels, category, valPtr)
         Marshal.FreeHGlobal(outLinePtr)
         Marshal.FreeHGlobal(titlePtr)
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
-        Marshal.FreeHGlobal(variablePtr)
+        Marshal.FreeHGlobal(valPtr)
         Return CInt(result)
     End Function
 
@@ -1667,19 +1667,19 @@ Public Class DotNetInvokeFensara
 
     Public Shared Function GetVariableFormatInProcDSManaged(ByVal index As Integer, ByRef errCode As Integer) As String
         Dim result As String
-        Dim varName As IntPtr
-        varName = GetVariableFormatInProcDS(index, errCode)
+        Dim varFormat As IntPtr
+        varFormat = GetVariableFormatInProcDS(index, errCode)
         'Call for ByRef return FENSARABackend variables , such as string 
-        result = EncodePtrToString(varName)
+        result = EncodePtrToString(varFormat)
         Return result
     End Function
 
     Public Shared Function GetVariableLabelInProcDSManaged(ByVal index As Integer, ByRef errCode As Integer) As String
         Dim result As String
-        Dim varName As IntPtr
-        varName = GetVariableLabelInProcDS(index, errCode)
+        Dim varLabel As IntPtr
+        varLabel = GetVariableLabelInProcDS(index, errCode)
         'Call for ByRef return FENSARABackend variables , such as string 
-        result = EncodePtrToString(varName)
+        result = EncodePtrToString(varLabel)
         Return result
     End Function
 
@@ -1758,12 +1758,12 @@ Public Class DotNetInvokeFensara
 
 
     Public Shared Function SetOneVarNameAndTypeManaged(ByVal varName As String, ByVal varType As Integer) As Integer
-        Dim varNamePtrs As IntPtr
+        Dim varNamePtr As IntPtr
         Dim result As Integer
-        varNamePtrs = StringToEncodePtr(varName)
+        varNamePtr = StringToEncodePtr(varName)
 
-        result = SetOneVarNameAndType(varNamePtrs, varType)
-        Marshal.FreeHGlobal(varNamePtrs)
+        result = SetOneVarNameAndType(varNamePtr, varType)
+        Marshal.FreeHGlobal(varNamePtr)
 
         Return result
     End Function
@@ -1774,22 +1774,22 @@ Public Class DotNetInvokeFensara
     ''' </summary>
     Public Shared Function GetNValueLabelsManaged(ByVal index As Integer, ByRef values() As Double, ByRef labels() As String) As Integer
         Dim result As Integer = 0
-        Dim lengthPtr As Integer
+        Dim numOfValueLabels As Integer
         Dim valuePtrs As IntPtr
         valuePtrs = IntPtr.Zero
-        Dim pptrLabel As IntPtr
-        pptrLabel = IntPtr.Zero
+        Dim labelPtrs As IntPtr
+        labelPtrs = IntPtr.Zero
 
-        ' The count comes back through lengthPtr and is only trusted when result is 0.
-        result = GetNValueLabels(index, valuePtrs, pptrLabel, lengthPtr)
+        ' The count comes back through numOfValueLabels and is only trusted when result is 0.
+        result = GetNValueLabels(index, valuePtrs, labelPtrs, numOfValueLabels)
         If result = 0 Then
 
             ' The output arrays are only replaced when the call succeeds, and a count of 0 gives a
             ' bound of -1 and so empty arrays. On a nonzero result, values and labels stay as the
             ' caller passed them.
-            ReDim values(lengthPtr - 1)
-            ReDim labels(lengthPtr - 1)
-            For i As Integer = 0 To lengthPtr - 1
+            ReDim values(numOfValueLabels - 1)
+            ReDim labels(numOfValueLabels - 1)
+            For i As Integer = 0 To numOfValueLabels - 1
                 Dim source(7) As Byte
                 For j As Integer = 0 To 7
                     ' Value i starts at byte offset 8*i; for example, the third value (i = 2)
@@ -1808,11 +1808,11 @@ Public Class DotNetInvokeFensara
 
                 ' Label i is the pointer at offset IntPtr.Size * i, so for i = 2 that is byte 16
                 ' in a 64-bit process and byte 8 in a 32-bit one.
-                labels(i) = EncodePtrToString(Marshal.ReadIntPtr(pptrLabel, IntPtr.Size * i))
+                labels(i) = EncodePtrToString(Marshal.ReadIntPtr(labelPtrs, IntPtr.Size * i))
             Next
             ' The backend's lists are released only after every value and label has been decoded,
             ' because the reads above point into them.
-            FreeNValueLabels(valuePtrs, pptrLabel, lengthPtr)
+            FreeNValueLabels(valuePtrs, labelPtrs, numOfValueLabels)
         End If
         Return result
     End Function
@@ -1823,26 +1823,26 @@ Public Class DotNetInvokeFensara
     ''' </summary>
     Public Shared Function GetCValueLabelsManaged(ByVal index As Integer, ByRef values() As String, ByRef labels() As String) As Integer
         Dim result As Integer = 0
-        Dim lengthPtr As Integer
+        Dim numOfValueLabels As Integer
         Dim valuePtrs As IntPtr
 
         valuePtrs = IntPtr.Zero
 
-        Dim pPtr2 As IntPtr
-        pPtr2 = IntPtr.Zero
+        Dim labelPtrs As IntPtr
+        labelPtrs = IntPtr.Zero
 
-        result = GetCValueLabels(index, valuePtrs, pPtr2, lengthPtr)
+        result = GetCValueLabels(index, valuePtrs, labelPtrs, numOfValueLabels)
         If result = 0 Then
-            ReDim values(lengthPtr - 1)
-            ReDim labels(lengthPtr - 1)
-            For i As Integer = 0 To lengthPtr - 1
+            ReDim values(numOfValueLabels - 1)
+            ReDim labels(numOfValueLabels - 1)
+            For i As Integer = 0 To numOfValueLabels - 1
                 ' Each pointer is decoded in the current encoding before the lists are released.
                 values(i) = EncodePtrToString(Marshal.ReadIntPtr(valuePtrs, IntPtr.Size * i))
-                labels(i) = EncodePtrToString(Marshal.ReadIntPtr(pPtr2, IntPtr.Size * i))
+                labels(i) = EncodePtrToString(Marshal.ReadIntPtr(labelPtrs, IntPtr.Size * i))
             Next
             ' Release happens after the loop so every entry has been copied into managed strings
             ' first.
-            FreeCValueLabels(valuePtrs, pPtr2, lengthPtr)
+            FreeCValueLabels(valuePtrs, labelPtrs, numOfValueLabels)
         End If
         Return result
     End Function
@@ -2275,22 +2275,22 @@ Public Class DotNetInvokeFensara
     ''' </summary>
     Public Shared Function GetVarNValueLabelInDSManaged(ByVal dsName As String, ByVal index As Integer, ByRef values() As Double, ByRef labels() As String) As Integer
         Dim result As Integer = 0
-        Dim lengthPtr As Integer
-        Dim valueptrs As IntPtr
+        Dim numOfValueLabels As Integer
+        Dim valuePtrs As IntPtr
         Dim dsNamePtr As IntPtr
         dsNamePtr = StringToEncodePtr(dsName)
-        valueptrs = IntPtr.Zero
-        Dim labelsa As IntPtr
-        labelsa = IntPtr.Zero
-        result = GetVarNValueLabelInDS(dsNamePtr, index, valueptrs, labelsa, lengthPtr)
+        valuePtrs = IntPtr.Zero
+        Dim labelPtrs As IntPtr
+        labelPtrs = IntPtr.Zero
+        result = GetVarNValueLabelInDS(dsNamePtr, index, valuePtrs, labelPtrs, numOfValueLabels)
         If result = 0 Then
 
-            ReDim values(lengthPtr - 1)
-            ReDim labels(lengthPtr - 1)
-            For i As Integer = 0 To lengthPtr - 1
+            ReDim values(numOfValueLabels - 1)
+            ReDim labels(numOfValueLabels - 1)
+            For i As Integer = 0 To numOfValueLabels - 1
                 Dim source(7) As Byte
                 For j As Integer = 0 To 7
-                    source(j) = Marshal.ReadByte(valueptrs, j + 8 * i)
+                    source(j) = Marshal.ReadByte(valuePtrs, j + 8 * i)
                 Next
                 Dim doubleDest As IntPtr
                 doubleDest = Marshal.AllocHGlobal(8)
@@ -2300,12 +2300,12 @@ Public Class DotNetInvokeFensara
                 values(i) = CDbl(Marshal.PtrToStructure(doubleDest, GetType(Double)))
                 Marshal.FreeHGlobal(doubleDest)
 
-                labels(i) = EncodePtrToString(Marshal.ReadIntPtr(labelsa, IntPtr.Size * i))
+                labels(i) = EncodePtrToString(Marshal.ReadIntPtr(labelPtrs, IntPtr.Size * i))
             Next
             ' Here the two lists are released separately with the generic array frees, each given
             ' the same count, instead of FreeNValueLabels.
-            FreeDoubleArray(valueptrs, lengthPtr)
-            FreeStringArray(labelsa, lengthPtr)
+            FreeDoubleArray(valuePtrs, numOfValueLabels)
+            FreeStringArray(labelPtrs, numOfValueLabels)
         End If
         Marshal.FreeHGlobal(dsNamePtr)
 
@@ -2317,32 +2317,32 @@ Public Class DotNetInvokeFensara
     ''' </summary>
     Public Shared Function GetVarCValueLabelInDSManaged(ByVal dsName As String, ByVal index As Integer, ByRef values() As String, ByRef labels() As String) As Integer
         Dim result As Integer = 0
-        Dim lengthPtr As Integer
+        Dim numOfValueLabels As Integer
         Dim dsNamePtr As IntPtr = IntPtr.Zero
         dsNamePtr = StringToEncodePtr(dsName)
 
-        Dim pTValPtr As IntPtr
+        Dim valuePtrs As IntPtr
 
-        pTValPtr = IntPtr.Zero
+        valuePtrs = IntPtr.Zero
 
-        Dim pTLabPtr1 As IntPtr
-        pTLabPtr1 = IntPtr.Zero
+        Dim labelPtrs As IntPtr
+        labelPtrs = IntPtr.Zero
 
-        result = GetVarCValueLabelInDS(dsNamePtr, index, pTValPtr, pTLabPtr1, lengthPtr)
+        result = GetVarCValueLabelInDS(dsNamePtr, index, valuePtrs, labelPtrs, numOfValueLabels)
 
         If result = 0 Then
 
-            ReDim values(lengthPtr - 1)
-            ReDim labels(lengthPtr - 1)
-            For i As Integer = 0 To lengthPtr - 1
-                values(i) = EncodePtrToString(Marshal.ReadIntPtr(pTValPtr, IntPtr.Size * i))
-                labels(i) = EncodePtrToString(Marshal.ReadIntPtr(pTLabPtr1, IntPtr.Size * i))
+            ReDim values(numOfValueLabels - 1)
+            ReDim labels(numOfValueLabels - 1)
+            For i As Integer = 0 To numOfValueLabels - 1
+                values(i) = EncodePtrToString(Marshal.ReadIntPtr(valuePtrs, IntPtr.Size * i))
+                labels(i) = EncodePtrToString(Marshal.ReadIntPtr(labelPtrs, IntPtr.Size * i))
             Next
 
             ' Both lists are released with FreeStringArray after decoding, each with the count the
             ' backend reported.
-            FreeStringArray(pTValPtr, lengthPtr)
-            FreeStringArray(pTLabPtr1, lengthPtr)
+            FreeStringArray(valuePtrs, numOfValueLabels)
+            FreeStringArray(labelPtrs, numOfValueLabels)
         End If
 
         Marshal.FreeHGlobal(dsNamePtr)
@@ -2805,27 +2805,22 @@ Public Class DotNetInvokeFensara
         Return result
     End Function
 
-    ''' <summary>
-    ''' categoryPtr holds the outline string and is passed in the outline position of
-    ''' AddCategoryFootnotes.
-    ''' </summary>
     Public Shared Function AddCategoryFootnotesManaged(ByVal outline As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, _
             ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal footnotes As String) As Integer
         Dim result As Integer
-        Dim categoryPtr As IntPtr
+        Dim outlinePtr As IntPtr
         Dim titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim footnotesPtr As IntPtr
         Dim dimNamePtr As IntPtr
 
-        ' The outline string is what is converted into categoryPtr.
-        categoryPtr = StringToEncodePtr(outline)
+        outlinePtr = StringToEncodePtr(outline)
         titlePtr = StringToEncodePtr(title)
         templateNamePtr = StringToEncodePtr(templateName)
         dimNamePtr = StringToEncodePtr(dimName)
         footnotesPtr = StringToEncodePtr(footnotes)
-        result = AddCategoryFootnotes(categoryPtr, titlePtr, templateNamePtr, isSplit, dimNamePtr, place, position, hideName, hideLabels, footnotesPtr)
-        Marshal.FreeHGlobal(categoryPtr)
+        result = AddCategoryFootnotes(outlinePtr, titlePtr, templateNamePtr, isSplit, dimNamePtr, place, position, hideName, hideLabels, footnotesPtr)
+        Marshal.FreeHGlobal(outlinePtr)
         Marshal.FreeHGlobal(titlePtr)
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
