@@ -216,13 +216,13 @@ Partial Public Class BasePivotTable
                 Dim varCount As UInteger
                 varCount = DotNetInvokeFensara.GetVariableCountManaged(fErrCode.errLevel)
                 If fErrCode.IsError() Then Throw New ErrorCode.FensaraException(fErrCode)
-                Dim varName2 As String
+                Dim name As String
                 ' Names are compared with String.Equals, so case matters, and the first match
                 ' wins.
                 For i As Integer = 0 To varCount - 1
-                    varName2 = DotNetInvokeFensara.GetVariableNameManaged(i, fErrCode.errLevel)
+                    name = DotNetInvokeFensara.GetVariableNameManaged(i, fErrCode.errLevel)
                     If fErrCode.IsError() Then Throw New ErrorCode.FensaraException(fErrCode)
-                    If varName.Equals(varName2) Then
+                    If varName.Equals(name) Then
                         varIndex = i
                         _formatVarName = varName
                         Exit For

@@ -97,14 +97,14 @@ Public Class DataCursor : Inherits BaseCursor
             Return Nothing
         End If
 
-        Dim snagg As Array = Me.fetchdata(-1)
+        Dim rows As Array = Me.fetchdata(-1)
 
         ' An empty result is returned as Nothing, not as a zero-length array.
-        If (0 = snagg.Length) Then
-            snagg = Nothing
+        If (0 = rows.Length) Then
+            rows = Nothing
         End If
 
-        Return snagg
+        Return rows
 
     End Function 'GetAllRows
 
@@ -143,12 +143,12 @@ Public Class DataCursor : Inherits BaseCursor
             Return Nothing
         End If
 
-        Dim snagg As Array = Me.fetchdata(nrows)
-        If 0 = snagg.Length Then
-            snagg = Nothing
+        Dim rows As Array = Me.fetchdata(nrows)
+        If 0 = rows.Length Then
+            rows = Nothing
         End If
 
-        Return snagg
+        Return rows
 
     End Function 'GetRows
 
@@ -160,7 +160,7 @@ Public Class DataCursor : Inherits BaseCursor
 
         CheckRunning()
 
-        Dim snagg As Array = Nothing
+        Dim row As Array = Nothing
         Dim RealCasenum As Integer = Me.CaseCount
 
         fErrCode.errLevel = DotNetInvokeFensara.NextCaseManaged()
@@ -183,7 +183,7 @@ Public Class DataCursor : Inherits BaseCursor
             End If
         End If
 
-        snagg = Array.CreateInstance(GetType(Object), fIndexSet.GetLength(0))
+        row = Array.CreateInstance(GetType(Object), fIndexSet.GetLength(0))
 
         If fVarSet Is Nothing Then
             Me.Close()
@@ -209,11 +209,11 @@ Public Class DataCursor : Inherits BaseCursor
             ' UserMissingInclude is passed to every cell read.
             element = newvar.GetCellValueFromFensaraDataSrc(incMissing)
             For Each arrpos In fIndexDict.Item(newvar.index).Values
-                snagg.SetValue(element, arrpos)
+                row.SetValue(element, arrpos)
             Next
         Next
 
-        Return snagg
+        Return row
 
     End Function 'GetRow
 
@@ -221,14 +221,14 @@ Public Class DataCursor : Inherits BaseCursor
 
         CheckRunning()
 
-        Dim temp As Integer
-        fErrCode.errLevel = DotNetInvokeFensara.IsEndSplitManaged(temp)
+        Dim endSplit As Integer
+        fErrCode.errLevel = DotNetInvokeFensara.IsEndSplitManaged(endSplit)
         If fErrCode.IsError Then
             Throw New ErrorCode.FensaraException(fErrCode)
         End If
 
         ' The backend reports end of split by writing exactly 1. Any other value means false.
-        If 1 = temp Then
+        If 1 = endSplit Then
             Return True
         Else
             Return False
@@ -339,7 +339,7 @@ Public Class DataCursor : Inherits BaseCursor
         Dim index As Integer
         Dim seq As Integer
         Dim tmp As Integer
-        Dim chill As Dictionary(Of Integer, Integer)
+        Dim positions As Dictionary(Of Integer, Integer)
         For index = values.GetLowerBound(0) To values.GetUpperBound(0)
             tmp = CType(values.GetValue(index), Integer)
             If dict.ContainsKey(tmp) Then
@@ -347,9 +347,9 @@ Public Class DataCursor : Inherits BaseCursor
                 dict.Item(tmp).Add(seq, index)
             Else
                 seq = 0
-                chill = New Dictionary(Of Integer, Integer)
-                chill.Add(seq, index)
-                dict.Add(tmp, chill)
+                positions = New Dictionary(Of Integer, Integer)
+                positions.Add(seq, index)
+                dict.Add(tmp, positions)
             End If
         Next
 
@@ -380,7 +380,7 @@ Public Class DataCursor : Inherits BaseCursor
 
         Dim seq As Integer
         Dim tmp As Integer
-        Dim chill As Dictionary(Of Integer, Integer)
+        Dim positions As Dictionary(Of Integer, Integer)
         Dim varIndex As Integer
 
         Dim appendLen As Integer = append.Length
@@ -404,9 +404,9 @@ Public Class DataCursor : Inherits BaseCursor
                 fIndexDict.Item(tmp).Add(seq, varIndex + preIndexLen)
             Else
                 seq = 0
-                chill = New Dictionary(Of Integer, Integer)
-                chill.Add(seq, varIndex + preIndexLen)
-                fIndexDict.Add(tmp, chill)
+                positions = New Dictionary(Of Integer, Integer)
+                positions.Add(seq, varIndex + preIndexLen)
+                fIndexDict.Add(tmp, positions)
             End If
         Next
 
@@ -431,8 +431,8 @@ Public Class DataCursor : Inherits BaseCursor
         Dim expand As Boolean
         Dim errout As Boolean
 
-        Dim snagg(,) As Object
-        Dim bigger_snagg(,) As Object
+        Dim rows(,) As Object
+        Dim oldRows(,) As Object
 
         case_num = 0
         ncells = 0
@@ -456,10 +456,10 @@ Public Class DataCursor : Inherits BaseCursor
             End If
         End If
 
-        ReDim snagg(size - 1, fIndexSet.GetLength(0) - 1)
+        ReDim rows(size - 1, fIndexSet.GetLength(0) - 1)
 
         Do
-            For findex = ncells To snagg.GetUpperBound(0)
+            For findex = ncells To rows.GetUpperBound(0)
                 cell = Me.GetRow
 
                 ' Level 0 means GetRow read a case. Any other level ends the fetch without
@@ -467,7 +467,7 @@ Public Class DataCursor : Inherits BaseCursor
                 If 0 = fErrCode.errLevel Then
                     Dim jj As Integer
                     For jj = 0 To cell.GetLength(0) - 1
-                        snagg.SetValue(cell.GetValue(jj), findex, jj)
+                        rows.SetValue(cell.GetValue(jj), findex, jj)
                     Next
 
                     case_num = case_num + 1
@@ -488,27 +488,27 @@ Public Class DataCursor : Inherits BaseCursor
             ' ReDim Preserve can only grow the last dimension, so rows are grown through a
             ' temporary copy instead. Array copies treat the 2-D array as flat in row-major
             ' order, so copying n*columns elements copies the first n rows.
-            ReDim bigger_snagg(size - 1, fIndexSet.GetLength(0) - 1)
-            Array.ConstrainedCopy(snagg, 0, bigger_snagg, 0, size * fIndexSet.GetLength(0))
+            ReDim oldRows(size - 1, fIndexSet.GetLength(0) - 1)
+            Array.ConstrainedCopy(rows, 0, oldRows, 0, size * fIndexSet.GetLength(0))
 
             ncells = size
             size = size * 2
 
-            ReDim snagg(size - 1, fIndexSet.GetLength(0) - 1)
-            Array.ConstrainedCopy(bigger_snagg, 0, snagg, 0, ncells * fIndexSet.GetLength(0))
+            ReDim rows(size - 1, fIndexSet.GetLength(0) - 1)
+            Array.ConstrainedCopy(oldRows, 0, rows, 0, ncells * fIndexSet.GetLength(0))
         Loop While True
 
         ' A completely filled buffer is returned as is. Otherwise it is trimmed to case_num
         ' rows, and zero cases gives a zero-length array.
         If size = case_num Then
-            Return snagg
+            Return rows
         Else
-            Dim nagg(,) As Object
+            Dim trimmed(,) As Object
 
-            ReDim nagg(case_num - 1, fIndexSet.GetLength(0) - 1)
-            Array.ConstrainedCopy(snagg, 0, nagg, 0, case_num * fIndexSet.GetLength(0))
+            ReDim trimmed(case_num - 1, fIndexSet.GetLength(0) - 1)
+            Array.ConstrainedCopy(rows, 0, trimmed, 0, case_num * fIndexSet.GetLength(0))
 
-            Return nagg
+            Return trimmed
         End If
 
     End Function 'fetchdata

@@ -220,20 +220,20 @@ Public Class DataCursorWrite : Inherits DataCursor : Implements IBaseWriteAppend
         If varName Is Nothing Then
             Throw New ArgumentNullException("varName")
         End If
-        Dim measurelevel2 As Integer
+        Dim levelCode As Integer
         Select Case measureLevel.ToUpper()
             Case "NOMINAL"
-                measurelevel2 = 2
+                levelCode = 2
             Case "ORDINAL"
-                measurelevel2 = 3
+                levelCode = 3
             Case "SCALE"
-                measurelevel2 = 4
+                levelCode = 4
             Case Else
                 fErrCode.errLevel = 34
 
                 Throw New ErrorCode.FensaraException(fErrCode)
         End Select
-        fErrCode.errLevel = DotNetInvokeFensara.SetVarMeasureLevelManaged(varName, measurelevel2)
+        fErrCode.errLevel = DotNetInvokeFensara.SetVarMeasureLevelManaged(varName, levelCode)
         If fErrCode.IsError Then
             Throw New ErrorCode.FensaraException(fErrCode)
         End If

@@ -74,14 +74,14 @@ Public Class Datastep
 
         fErrCode.Reset()
 
-        Dim ds0 As String = DotNetInvokeFensara.GetActiveManaged(fErrCode.errLevel)
+        Dim activeName As String = DotNetInvokeFensara.GetActiveManaged(fErrCode.errLevel)
         If fErrCode.IsError() Then
             Throw New FensaraException(fErrCode)
         End If
 
         ' String.Equals is an ordinal, case-sensitive comparison, so names that differ only in
         ' case count as different datasets.
-        Return ds0.Equals(ds.Name)
+        Return activeName.Equals(ds.Name)
 
     End Function 'IsActive
 
@@ -114,8 +114,8 @@ Public Class Datastep
 
         Dim isDSetExistFlag As Boolean = False
         Dim dataset As DsDataset
-        Dim marray() As DsDataset = GetDatasetObjects()
-        For Each dataset In marray
+        Dim datasets() As DsDataset = GetDatasetObjects()
+        For Each dataset In datasets
             If (dataset.Name.Equals(ds)) Then
                 isDSetExistFlag = True
                 Exit For
@@ -168,9 +168,9 @@ Public Class Datastep
     ''' </summary>
     Friend Shared Sub CloseIn()
         DotNetInvokeFensara.EndDataStepManaged()
-        Dim mdsDataset As DsDataset
-        For Each mdsDataset In GetDatasetObjects()
-            mdsDataset.Close()
+        Dim dataset As DsDataset
+        For Each dataset In GetDatasetObjects()
+            dataset.Close()
         Next
         fDSp = Nothing
     End Sub

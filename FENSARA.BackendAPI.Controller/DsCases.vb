@@ -789,15 +789,15 @@ Public Class DsCases
         Function GetNumericValue(ByVal index As Integer, ByRef sysMissing As Boolean) As Double
             fErrCode.Reset()
 
-            Dim type As Integer
+            Dim isMissing As Integer
 
-            Dim value As Double = DotNetInvokeFensara.GetNCellValueManaged(Me._dataset.Name, Me._rindex, index, type, fErrCode.errLevel)
+            Dim value As Double = DotNetInvokeFensara.GetNCellValueManaged(Me._dataset.Name, Me._rindex, index, isMissing, fErrCode.errLevel)
 
             If fErrCode.IsError() Then
                 Throw New FensaraException(fErrCode)
             End If
 
-            If type = 2 Then '系统缺失值
+            If isMissing = 2 Then '系统缺失值
                 ' The flag is set here and never cleared, so callers must pass it in as False.
                 sysMissing = True
             End If
@@ -818,9 +818,9 @@ Public Class DsCases
         Function GetStringValue(ByVal index As Integer) As String
             fErrCode.Reset()
 
-            Dim type As Integer
+            Dim isMissing As Integer
 
-            Dim value As String = DotNetInvokeFensara.GetCCellValueManaged(Me._dataset.Name, Me._rindex, index, type, fErrCode.errLevel)
+            Dim value As String = DotNetInvokeFensara.GetCCellValueManaged(Me._dataset.Name, Me._rindex, index, isMissing, fErrCode.errLevel)
 
             If fErrCode.IsError() Then
                 Throw New FensaraException(fErrCode)
