@@ -712,7 +712,7 @@ Partial Public Class BasePivotTable
 
         CheckRunning()
 
-        If Not Dimension.Place.IsDefined((GetType(Dimension.Place)), place) Then
+        If Not Dimension.Place.IsDefined(GetType(Dimension.Place), place) Then
             Throw New ArgumentException("Not a valid Dimension.Place.", "place")
         End If
 
@@ -735,11 +735,10 @@ Partial Public Class BasePivotTable
 
     Public Sub Close()
         ' Signal the end of modification
-        Dim table As Object = Me
         ' With no procedure, Close only marks the table as not running. It needs no CheckRunning,
         ' so repeated calls are accepted.
         If (DotNetInvokeFensara.HasProcedureManaged()) Then
-            Processor.CloseProcedureInstance(table)
+            Processor.CloseProcedureInstance(Me)
             Dim cursorCount As Integer
             DotNetInvokeFensara.HasCursorManaged(cursorCount)
             ' The inner procedure is released only when it is registered, no procedure instance

@@ -313,8 +313,7 @@ Public Class DataCursorWrite : Inherits DataCursor : Implements IBaseWriteAppend
             Return
 
         End If
-        Dim tmp As Double = CDbl(value)
-        fErrCode.errLevel = DotNetInvokeFensara.SetValueNumericManaged(varName, tmp)
+        fErrCode.errLevel = DotNetInvokeFensara.SetValueNumericManaged(varName, CDbl(value))
         If fErrCode.IsError Then
             Throw New ErrorCode.FensaraException(fErrCode)
         End If
@@ -334,7 +333,7 @@ Public Class DataCursorWrite : Inherits DataCursor : Implements IBaseWriteAppend
             Return
 
         End If
-        fErrCode.errLevel = DotNetInvokeFensara.SetValueCharManaged(varName, value, CInt(value.Length))
+        fErrCode.errLevel = DotNetInvokeFensara.SetValueCharManaged(varName, value, value.Length)
         If fErrCode.IsError Then
             Throw New ErrorCode.FensaraException(fErrCode)
         End If
@@ -388,7 +387,7 @@ Public Class DataCursorAppend : Inherits BaseCursor : Implements IBaseWriteAppen
             Return
 
         End If
-        fErrCode.errLevel = DotNetInvokeFensara.SetValueCharManaged(varName, value, CInt(value.Length))
+        fErrCode.errLevel = DotNetInvokeFensara.SetValueCharManaged(varName, value, value.Length)
         If fErrCode.IsError Then
             Throw New ErrorCode.FensaraException(fErrCode)
         End If
@@ -405,8 +404,7 @@ Public Class DataCursorAppend : Inherits BaseCursor : Implements IBaseWriteAppen
             Return
 
         End If
-        Dim tmp As Double = CDbl(value)
-        fErrCode.errLevel = DotNetInvokeFensara.SetValueNumericManaged(varName, tmp)
+        fErrCode.errLevel = DotNetInvokeFensara.SetValueNumericManaged(varName, CDbl(value))
         If fErrCode.IsError Then
             Throw New ErrorCode.FensaraException(fErrCode)
         End If

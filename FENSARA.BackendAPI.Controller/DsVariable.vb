@@ -102,13 +102,12 @@ Public Class DsVariable
     Public Property Type() As Integer
         Get
             fErrCode.Reset()
-            Dim _dsVarType As String = GetVarTypeInDSManaged(Me._dataset.Name, Me._index, fErrCode.errLevel)
+            Dim _dsVarType As Integer = GetVarTypeInDSManaged(Me._dataset.Name, Me._index, fErrCode.errLevel)
 
             If fErrCode.IsError Then Throw New FensaraException(fErrCode)
-            ' The backend reports the type as a string. Type 0 is treated as numeric by the
-            ' missing-value and value-label members, and any other value as character or
-            ' date-time.
-            Return CInt(_dsVarType)
+            ' Type 0 is treated as numeric by the missing-value and value-label members, and any
+            ' other value as character or date-time.
+            Return _dsVarType
         End Get
         Set(ByVal Value As Integer)
             fErrCode.Reset()
@@ -149,10 +148,10 @@ Public Class DsVariable
     Public Property Alignment() As Integer
         Get
             fErrCode.Reset()
-            Dim _dsVarAlign As String = GetVarAlignmentInDSManaged(Me._dataset.Name, Me._index, fErrCode.errLevel)
+            Dim _dsVarAlign As Integer = GetVarAlignmentInDSManaged(Me._dataset.Name, Me._index, fErrCode.errLevel)
 
             If fErrCode.IsError Then Throw New FensaraException(fErrCode)
-            Return CInt(_dsVarAlign)
+            Return _dsVarAlign
         End Get
         Set(ByVal Value As Integer)
             fErrCode.Reset()
@@ -173,10 +172,10 @@ Public Class DsVariable
     Public Property ColumnWidth() As Integer
         Get
             fErrCode.Reset()
-            Dim _dsVarColWidth As String = GetVarColumnWidthInDSManaged(Me._dataset.Name, Me._index, fErrCode.errLevel)
+            Dim _dsVarColWidth As Integer = GetVarColumnWidthInDSManaged(Me._dataset.Name, Me._index, fErrCode.errLevel)
 
             If fErrCode.IsError Then Throw New FensaraException(fErrCode)
-            Return CInt(_dsVarColWidth)
+            Return _dsVarColWidth
         End Get
         Set(ByVal Value As Integer)
             fErrCode.Reset()

@@ -222,7 +222,7 @@ Public Class Processor
         ' three lines, elements 0 and 1 are queued and element 2 is submitted.
         For idx As Integer = 0 To cmdLines.GetUpperBound(0) - 1
             Dim cmdToSubmit As Object
-            cmdToSubmit = cmdLines.GetValue((idx))
+            cmdToSubmit = cmdLines.GetValue(idx)
             QueueCmd(CType(cmdToSubmit, String))
         Next
 
@@ -1479,9 +1479,9 @@ Public Class Processor
         If indexSet IsNot Nothing Then indexSet = indexSet.Cast(Of Integer)().ToArray()
         Select Case accessType
             Case CursorAccess.Read
-                Processor.fCur = New DataCursor(CType((indexSet), Integer()), fErrCode)
+                Processor.fCur = New DataCursor(CType(indexSet, Integer()), fErrCode)
             Case CursorAccess.Write
-                Processor.fCur = New DataCursorWrite(CType((indexSet), Integer()), fErrCode)
+                Processor.fCur = New DataCursorWrite(CType(indexSet, Integer()), fErrCode)
             ' An append cursor is built without indexSet; any index list given is ignored.
             Case CursorAccess.Append
                 Processor.fCur = New DataCursorAppend(fErrCode)
@@ -1559,7 +1559,7 @@ Public Class Processor
 
 
     Private Sub SubmitCmd(ByVal cmd As String)
-        Dim cmdlast As Object
+        Dim cmdlast As String
         ' As in QueueCmd, an empty or whitespace-only last command is submitted unchanged instead
         ' of being split into nothing.
         If (cmd.Trim() = "") Then
@@ -1576,15 +1576,15 @@ Public Class Processor
             ' All parts but the last are queued, and only the last goes through SubmitManaged. A
             ' command "A\nB\nC", written with literal backslash-n, queues A and B and submits C.
             For idx As Integer = 0 To cmdParts.GetUpperBound(0) - 1
-                cmdPart = CType(cmdParts.GetValue(idx), String)
+                cmdPart = cmdParts(idx)
                 fErrCode.errLevel = DotNetInvokeFensara.QueueCommandPartManaged(cmdPart, cmdPart.Length)
                 If (fErrCode.IsError()) Then
                     Throw New ErrorCode.FensaraException(fErrCode)
                 End If
             Next
 
-            cmdlast = cmdParts.GetValue(cmdParts.GetUpperBound(0))
-            fErrCode.errLevel = DotNetInvokeFensara.SubmitManaged(CType(cmdlast, String), cmdlast.Length)
+            cmdlast = cmdParts(cmdParts.GetUpperBound(0))
+            fErrCode.errLevel = DotNetInvokeFensara.SubmitManaged(cmdlast, cmdlast.Length)
             If (fErrCode.IsError()) Then
                 Throw New ErrorCode.FensaraException(fErrCode)
             End If

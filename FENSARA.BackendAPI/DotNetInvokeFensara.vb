@@ -1185,11 +1185,8 @@ Public Class DotNetInvokeFensara
         Return result
     End Function
 
-    ''' <summary>
-    ''' The status comes back through result and is returned with CInt.
-    ''' </summary>
     Public Shared Function AddNumberCategoryManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal category As Double) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1202,11 +1199,11 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(titlePtr)
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
-        Return CInt(result)
+        Return result
     End Function
 
     Public Shared Function AddStringCategoryManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal category As String) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1222,11 +1219,11 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
         Marshal.FreeHGlobal(categoryPtr)
-        Return CInt(result)
+        Return result
     End Function
 
     Public Shared Function AddVarNameCategoryManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal category As Integer) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1240,11 +1237,11 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(titlePtr)
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
-        Return CInt(result)
+        Return result
     End Function
 
     Public Shared Function AddVarValueDoubleCategoryManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal category As Integer, ByVal d As Double) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1258,11 +1255,11 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(titlePtr)
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
-        Return CInt(result)
+        Return result
     End Function
 
     Public Shared Function AddVarValueStringCategoryManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal category As Integer, ByVal ch As String) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1279,11 +1276,11 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
         Marshal.FreeHGlobal(valPtr)
-        Return CInt(result)
+        Return result
     End Function
 
     Public Shared Function SetNumberCellManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal cellVal As Double) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1296,11 +1293,11 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(titlePtr)
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
-        Return CInt(result)
+        Return result
     End Function
 
     Public Shared Function SetStringCellManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal cellVal As String) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1316,11 +1313,11 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
         Marshal.FreeHGlobal(cellValPtr)
-        Return CInt(result)
+        Return result
     End Function
 
     Public Shared Function SetVarNameCellManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal cellVal As Integer) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1334,11 +1331,11 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(titlePtr)
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
-        Return CInt(result)
+        Return result
     End Function
 
     Public Shared Function SetVarValueDoubleCellManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal cellVal As Integer, ByVal d As Double) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1352,12 +1349,12 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(titlePtr)
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
-        Return CInt(result)
+        Return result
 
     End Function
 
     Public Shared Function SetVarValueStringCellManaged(ByVal outLine As String, ByVal title As String, ByVal templateName As String, ByVal isSplit As Boolean, ByVal dimName As String, ByVal place As Integer, ByVal position As Integer, ByVal hideName As Boolean, ByVal hideLabels As Boolean, ByVal cellVal As Integer, ByVal ch As String) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
         Dim outLinePtr As IntPtr, titlePtr As IntPtr
         Dim templateNamePtr As IntPtr
         Dim dimNamePtr As IntPtr
@@ -1374,7 +1371,7 @@ Public Class DotNetInvokeFensara
         Marshal.FreeHGlobal(templateNamePtr)
         Marshal.FreeHGlobal(dimNamePtr)
         Marshal.FreeHGlobal(valPtr)
-        Return CInt(result)
+        Return result
     End Function
 
     ''' <summary>
@@ -1421,14 +1418,14 @@ Public Class DotNetInvokeFensara
     End Function
 
     Public Shared Function StartProcedureManaged(ByVal procName As String) As Integer
-        Dim result As IntPtr
+        Dim result As Integer
 
         Dim procNamePtr As IntPtr
 
         procNamePtr = StringToEncodePtr(procName)
         result = StartProcedure(procNamePtr)
         Marshal.FreeHGlobal(procNamePtr)
-        Return CInt(result)
+        Return result
     End Function
 
     Public Shared Function SplitChangeManaged(ByVal procName As String) As Integer
@@ -1521,7 +1518,6 @@ Public Class DotNetInvokeFensara
         varMissVal1Ptr = StringToEncodePtr(missingVal1)
         varMissVal2Ptr = StringToEncodePtr(missingVal2)
         varMissVal3Ptr = StringToEncodePtr(missingVal3)
-        result = 0
         result = SetVarCMissingValues(varNamePtr, missingFormat, varMissVal1Ptr, varMissVal2Ptr, varMissVal3Ptr)
         Marshal.FreeHGlobal(varNamePtr)
         Marshal.FreeHGlobal(varMissVal1Ptr)
@@ -1536,7 +1532,6 @@ Public Class DotNetInvokeFensara
 
         varNamePtr = StringToEncodePtr(varName)
 
-        result = 0
         result = SetVarNMissingValues(varNamePtr, missingFormat, missingVal1, missingVal2, missingVal3)
         Marshal.FreeHGlobal(varNamePtr)
 
