@@ -180,7 +180,7 @@ Partial Public Class BasePivotTable
                 ' Valid indexes are 0 to count - 1. With 3 variables, 0, 1 and 2 are accepted and
                 ' anything else raises error 10.
                 If varIndex < 0 OrElse varIndex >= varCount Then
-                    fErrCode.errLevel = 10
+                    fErrCode.errLevel = ErrorCode.ErrorLevel.INVALIDVARFILEINDEX
                     Throw New ErrorCode.FensaraException(fErrCode)
                 Else
                     ' The name is kept so GetDefaultFormatSpec can report it alongside the spec.
@@ -231,7 +231,7 @@ Partial Public Class BasePivotTable
 
                 ' No match leaves varIndex at -1 and raises error 27.
                 If varIndex < 0 Then
-                    fErrCode.errLevel = 27
+                    fErrCode.errLevel = ErrorCode.ErrorLevel.INVALIDVARNAME
                     Throw New ErrorCode.FensaraException(fErrCode)
                 End If
             ' Specs that take no variable ignore varName and keep index -1.

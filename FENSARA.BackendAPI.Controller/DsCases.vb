@@ -341,7 +341,7 @@ Public Class DsCases
 
         ' Checked before Count is read, so an invalid column costs no engine call.
         If varIndex < 0 OrElse varIndex >= Me.VariableCount Then
-            fErrCode.errLevel = 10
+            fErrCode.errLevel = ErrorLevel.INVALIDVARFILEINDEX
             Throw New FensaraException(fErrCode)
         End If
 
@@ -456,7 +456,7 @@ Public Class DsCases
         ' also out of range.
         If array IsNot Nothing AndAlso array.Rank = 1 Then
             If varIndex < 0 OrElse varIndex >= Me.VariableCount Then
-                fErrCode.errLevel = 10
+                fErrCode.errLevel = ErrorLevel.INVALIDVARFILEINDEX
                 Throw New FensaraException(fErrCode)
             End If
 

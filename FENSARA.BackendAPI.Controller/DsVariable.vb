@@ -32,7 +32,7 @@ Public Class DsVariable
         ' The index is checked against the backend's current count, so the valid range is 0 to
         ' varCount-1. For example, 5 variables allow 0..4. The negative check comes first.
         If index < 0 OrElse index >= varCount Then
-            fErrCode.errLevel = 10
+            fErrCode.errLevel = ErrorLevel.INVALIDVARFILEINDEX
             Throw New FensaraException(fErrCode)
         End If
 

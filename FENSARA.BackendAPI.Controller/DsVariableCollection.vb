@@ -228,7 +228,7 @@ Public Class DsVariableCollection
 
         ' The valid range is 0 to Count - 1. Anything outside raises error 10.
         If (index < 0 OrElse index >= Count) Then
-            fErrCode.errLevel = 10
+            fErrCode.errLevel = ErrorCode.ErrorLevel.INVALIDVARFILEINDEX
             Throw New ErrorCode.FensaraException(fErrCode)
         End If
 

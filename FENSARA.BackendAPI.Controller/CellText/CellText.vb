@@ -172,7 +172,7 @@ Namespace CellText
                         ' count is done in Long. Example: with 5 variables, indices 0 to 4 are
                         ' accepted and 5 raises error level 10.
                         If varIndex < 0 OrElse varIndex >= varCount Then
-                            fErrCode.errLevel = 10
+                            fErrCode.errLevel = ErrorCode.ErrorLevel.INVALIDVARFILEINDEX
                             Throw New Controller.ErrorCode.FensaraException(Me.fErrCode)
                         Else
                             Exit Select
@@ -252,7 +252,7 @@ Namespace CellText
                         ' Reached only for the variable formats. A name not found among the
                         ' dataset's variables raises error level 27.
                         If _varIndex < 0 Then
-                            fErrCode.errLevel = 27
+                            fErrCode.errLevel = ErrorCode.ErrorLevel.INVALIDVARNAME
                             Throw New Controller.ErrorCode.FensaraException(Me.fErrCode)
                         End If
                     Case Else
@@ -498,7 +498,7 @@ Namespace CellText
             ' Same range rule as Number: with 5 variables, indices 0 to 4 pass and anything else
             ' raises error level 10.
             If varIndex < 0 OrElse varIndex >= varCount Then
-                fErrCode.errLevel = 10
+                fErrCode.errLevel = ErrorCode.ErrorLevel.INVALIDVARFILEINDEX
                 Throw New Controller.ErrorCode.FensaraException(Me.fErrCode)
             Else
                 _index = varIndex
@@ -539,7 +539,7 @@ Namespace CellText
             Next
 
             If _index < 0 Then
-                fErrCode.errLevel = 27
+                fErrCode.errLevel = ErrorCode.ErrorLevel.INVALIDVARNAME
                 Throw New Controller.ErrorCode.FensaraException(Me.fErrCode)
             End If
 
