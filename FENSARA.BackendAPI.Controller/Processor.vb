@@ -761,7 +761,7 @@ Public Class Processor
     ''' </summary>
     ''' <param name="title">The pivot table title.</param>
     ''' <param name="templateName">The HTML OMS TemplateName tag for the pivot table.</param>
-    ''' <param name="outline">The string presented in the Outline,and it is specified as a ¡°/¡±-separated string.</param>
+    ''' <param name="outline">The string presented in the Outline,and it is specified as a "/"-separated string.</param>
     ''' <returns>BasePivotTable instance.</returns>
     ''' <remarks></remarks>
     Public Function GetBasePivotTableInstance(ByVal title As String, ByVal templateName As String, ByVal outline As String) As BasePivotTable
@@ -773,7 +773,7 @@ Public Class Processor
     ''' </summary>
     ''' <param name="title">The pivot table title.</param>
     ''' <param name="templateName">The HTML OMS TemplateName tag for the pivot table.</param>
-    ''' <param name="outline">The string presented in the Outline,and it is specified as a ¡°/¡±-separated string.</param>
+    ''' <param name="outline">The string presented in the Outline,and it is specified as a "/"-separated string.</param>
     ''' <param name="isSplit">Decides whether the pivot table will be split into sub-tables by split vars.</param>
     ''' <returns>BasePivotTable instance. If the same table has already created and was active, then the same instance will be returned.</returns>
     ''' <remarks>If outline is an Empty string, then the outline is the same as title.</remarks>
@@ -832,7 +832,7 @@ Public Class Processor
     ''' </summary>
     ''' <param name="name">The Text Block name.</param>
     ''' <param name="content">The HTML formatted text content.</param>
-    ''' <param name="outline">The string presented in the Outline,and it is specified as a ¡°/¡±-separated string.</param>
+    ''' <param name="outline">The string presented in the Outline,and it is specified as a "/"-separated string.</param>
     ''' <returns>TextBlock instance. If the same table has already created and was active, then the same instance will be returned.</returns>
     ''' <remarks></remarks>
     Public Function GetTextBlockInstance(ByVal name As String, ByVal content As String, ByVal outline As String) As TextBlock
