@@ -1371,9 +1371,9 @@ Public Class Processor
     ''' <remarks></remarks>
     Public Function GetMultiResponseSet(ByVal mrsetName As String) As VariableSetInfo
         Dim label As String = Nothing
-        Dim mcountflag As Integer
-        Dim varCount As Integer
-        Dim nativeType As String = Nothing
+        Dim code As Integer
+        Dim dataType As Integer
+        Dim countedValue As String = Nothing
         Dim varNames As String() = Nothing
         Dim setinfo As VariableSetInfo
 
@@ -1386,12 +1386,12 @@ Public Class Processor
         If (mrsetName Is Nothing) Then
             Throw (New ArgumentNullException())
         End If
-        fErrCode.errLevel = DotNetInvokeFensara.GetMultiResponseSetManaged(mrsetName, label, mcountflag, nativeType, varCount, varNames)
+        fErrCode.errLevel = DotNetInvokeFensara.GetMultiResponseSetManaged(mrsetName, label, code, countedValue, dataType, varNames)
         If (fErrCode.IsError()) Then
             Throw (New ErrorCode.FensaraException(fErrCode))
         End If
         ' The set name is stored as passed in, together with the values the engine filled in.
-        setinfo = New AssistType.VariableSetInfo(mrsetName, label, mcountflag, nativeType, varCount, varNames)
+        setinfo = New AssistType.VariableSetInfo(mrsetName, label, code, countedValue, dataType, varNames)
         Return setinfo
     End Function
 
